@@ -236,9 +236,9 @@ namespace BriviVia
                 object app = ExcelDnaUtil.Application;
 
                 double sum = 0;
-                // Throws for a single-cell argument, since Excel then passes a scalar; the catch
-                // makes the result 0.
-                object[,] values = (object[,])rng;
+                // rng is an address as text, like COUNTCOLOR's; the sizes come from the range it names.
+                object target = GetComProperty(app, "Range", rng);
+                object[,] values = GetComProperty(target, "Value2") as object[,] ?? new object[1, 1];
 
                 // Lấy màu của ô được chọn
                 object colorRange = GetComProperty(app, "Range", colorCell);
@@ -248,8 +248,6 @@ namespace BriviVia
                 // Duyệt vùng tính tổng
                 int rowRng = values.GetLength(0);
                 int colRng = values.GetLength(1);
-
-                object target = GetComProperty(app, "Range", rng);
 
                 // Range.Cells is 1-based, matching the row and column counts of the value array.
                 for (int r = 1; r <= rowRng; r++)

@@ -1,0 +1,49 @@
+// Stand-in for Excel-DNA's XlCall and ExcelDnaUtil: the few C API calls the add-in makes, answered
+// from the Excel stand-in's running Application.
+using System;
+using Microsoft.Office.Interop.Excel;
+
+namespace ExcelDna.Integration
+{
+    public static class ExcelDnaUtil
+    {
+        /// <summary>The Excel stand-in's running Application.</summary>
+        public static object Application => Microsoft.Office.Interop.Excel.Application.Running;
+    }
+
+    public static class XlCall
+    {
+        public const int xlfCaller = 89;
+        public const int xlCoerce = 0x4000 | 2;
+        public const int xlSheetNm = 0x4000 | 5;
+
+        /// <summary>
+        /// xlfCaller: the cell being computed, as an ExcelReference; xlSheetNm: "[Book.xlsx]Sheet" of a
+        /// reference; xlCoerce: the values of a reference (a scalar, or a 0-based object[,]).
+        /// </summary>
+        public static object Excel(int xlFunction, params object[] parameters)
+        {
+            var app = Microsoft.Office.Interop.Excel.Application.Running;
+            switch (xlFunction)
+            {
+                case xlfCaller:
+                    var c = app.Caller as Range;
+                    if (c == null) return ExcelError.ExcelErrorRef;
+                    return new ExcelReference(c.Row - 1, c.Row - 1, c.Column - 1, c.Column - 1, c.Worksheet);
+                case xlSheetNm:
+                    var sheet = ((ExcelReference)parameters[0]).Sheet;
+                    return "[" + sheet.Parent.Name + "]" + sheet.Name;
+                case xlCoerce:
+                    return app.ToDna(((ExcelReference)parameters[0]).Range.Value2);
+                default:
+                    throw new NotSupportedException("XlCall " + xlFunction + " is not in the stand-in");
+            }
+        }
+    }
+}
+
+namespace ExcelDna.Integration.Rtd
+{
+    /// <summary>Placeholder: the add-in imports this namespace but uses none of it.</summary>
+    public abstract class ExcelRtdServer { }
+}
