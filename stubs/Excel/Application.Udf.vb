@@ -11,6 +11,7 @@ Namespace Microsoft.Office.Interop.Excel
         Private _udfCall As Regex
         Private _dna As Assembly
         Private _caller As Range
+        Private _xllDir As String
         Private Shared ReadOnly RefPattern As New Regex("^(('[^']+'|[^'!(),""]+)!)?\$?[A-Za-z]{1,3}\$?\d+(:\$?[A-Za-z]{1,3}\$?\d+)?$")
 
         ''' <summary>The cell whose formula is being computed (Nothing outside a calculation).</summary>
@@ -24,6 +25,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public Function RegisterXLL(Filename As String) As Boolean
             If Not IO.File.Exists(Filename) Then Return False
             If _udfCall Is Nothing Then AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf Loaded
+            _xllDir = IO.Path.GetDirectoryName(IO.Path.GetFullPath(Filename))
             Dim asm = Assembly.LoadFrom(Filename)
             For Each t In asm.GetTypes()
                 Dim addIn = t.GetInterfaces().FirstOrDefault(Function(i) i.FullName = "ExcelDna.Integration.IExcelAddIn")
@@ -45,10 +47,16 @@ Namespace Microsoft.Office.Interop.Excel
             Return True
         End Function
 
-        ''' <summary>A dependency of the add-in resolves to the assembly of that name already loaded (e.g. ExcelDna.Integration).</summary>
-        Private Shared Function Loaded(sender As Object, e As ResolveEventArgs) As Assembly
+        ''' <summary>
+        ''' A dependency of the add-in resolves to the assembly of that name already loaded (e.g. ExcelDna.Integration),
+        ''' else to name.dll beside the add-in.
+        ''' </summary>
+        Private Function Loaded(sender As Object, e As ResolveEventArgs) As Assembly
             Dim n = New AssemblyName(e.Name).Name
-            Return AppDomain.CurrentDomain.GetAssemblies().FirstOrDefault(Function(a) a.GetName().Name = n)
+            Dim a = AppDomain.CurrentDomain.GetAssemblies().FirstOrDefault(Function(x) x.GetName().Name = n)
+            If a IsNot Nothing Then Return a
+            Dim p = IO.Path.Combine(If(_xllDir, ""), n & ".dll")
+            Return If(IO.File.Exists(p), Assembly.LoadFrom(p), Nothing)
         End Function
 
         Friend Sub CloseAddIns()

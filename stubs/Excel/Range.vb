@@ -189,7 +189,10 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property NumberFormat As Object
             Get
                 Dim f = Worksheet.Xl.Cell(A(0), A(1)).Style.NumberFormat
-                Return If(String.IsNullOrEmpty(f.Format), If(f.NumberFormatId = 0, "General", CObj(f.NumberFormatId.ToString())), f.Format)
+                If Not String.IsNullOrEmpty(f.Format) Then Return f.Format
+                Dim builtIn As New Dictionary(Of Integer, String) From {{0, "General"}, {1, "0"}, {2, "0.00"}, {3, "#,##0"}, {4, "#,##0.00"},
+                    {9, "0%"}, {10, "0.00%"}, {14, "m/d/yyyy"}, {20, "h:mm"}, {22, "m/d/yyyy h:mm"}, {49, "@"}}
+                Return If(builtIn.ContainsKey(f.NumberFormatId), builtIn(f.NumberFormatId), "General")
             End Get
             Set(v As Object)
                 ForXl(Sub(x) x.Style.NumberFormat.Format = CStr(v))
