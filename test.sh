@@ -10,12 +10,13 @@ PROJECTS=(
   stubs/ExcelDna/ExcelDna.Integration.csproj
   stubs/ExcelDna.IntelliSense/ExcelDna.IntelliSense.csproj
   001_BriviVia/src/BriviVia.csproj
-  # add here once they build: stubs/Vsto/Vsto.vbproj 002_BelneLia/src/BelneLia.vbproj stubs/ExcelHost/ExcelHost.vbproj
+  stubs/Vsto/Vsto.vbproj
+  002_BelneLia/src/BelneLia.vbproj
 )
 # Test projects: built, then their assemblies run.
 TESTS=(
   tests/BriviVia.Tests/BriviVia.Tests.csproj
-  # add here: tests/BelneLia.Tests/BelneLia.Tests.vbproj
+  tests/BelneLia.Tests/BelneLia.Tests.vbproj
 )
 
 assemblies=()

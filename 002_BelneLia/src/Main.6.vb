@@ -230,7 +230,7 @@ Partial Public Class Main
                 Exit Sub
             End Try
 
-            Using st As New ExcelUiStateScope(App, restoreScreenUpdating:=True, restoreCalculation:=False, forceEnableEventsTrue:=True)
+            Using st As New ExcelUiStateScope(App, setManualCalc:=False, setEnableEventsFalse:=False)
                 Dim matchCount As Integer = 0
                 ' Each area is a contiguous block of visible rows. Writing only those rows leaves
                 ' rows hidden by a filter untouched. For example, visible rows 1-3 and 6-10 give
@@ -350,7 +350,7 @@ Partial Public Class Main
 
         Try
             ' BẮT BUỘC KHÓA UI VÀ MODE SELECTION
-            Using uiState As New ExcelUiStateScope(App, restoreScreenUpdating:=False, restoreCalculation:=True, forceEnableEventsTrue:=True)
+            Using uiState As New ExcelUiStateScope(App, setManualCalc:=True, setEnableEventsFalse:=False)
                 If swapValues Then SwapRangeValues(r1, r2)
                 If swapFormats Then SwapRangeFormats(r1, r2)
             End Using

@@ -342,7 +342,7 @@ End Class
 
 <System.Diagnostics.DebuggerNonUserCode()>
 <System.CodeDom.Compiler.GeneratedCode("Microsoft.VisualStudio.Tools.Office.ProgrammingModel.dll", "17.0.0.0")>
-Friend NotInheritable Class ThisRibbonCollection
+Partial Friend NotInheritable Class ThisRibbonCollection
     Inherits Microsoft.Office.Tools.Ribbon.RibbonCollectionBase
 
     <System.Diagnostics.DebuggerNonUserCode()>

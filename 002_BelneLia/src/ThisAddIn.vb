@@ -241,12 +241,12 @@ Public NotInheritable Class ThisAddIn
         End Try
     End Sub
 
-    Private Sub Application_WorkbookOpen(ByVal Wb As Workbook)
+    Private Sub Application_WorkbookOpen(ByVal Wb As Workbook) Handles Application.WorkbookOpen
         XllFunctionHelper.RemoveShadowingUdfNames(Wb)
         ScheduleSheetListRefresh()
     End Sub
 
-    Private Sub Application_WindowActivate(ByVal Wb As Microsoft.Office.Interop.Excel.Workbook, ByVal Wn As Microsoft.Office.Interop.Excel.Window)
+    Private Sub Application_WindowActivate(ByVal Wb As Microsoft.Office.Interop.Excel.Workbook, ByVal Wn As Microsoft.Office.Interop.Excel.Window) Handles Application.WindowActivate
         ScheduleSheetListRefresh()
     End Sub
 
@@ -277,7 +277,7 @@ Public NotInheritable Class ThisAddIn
     'Tự động điền NKTC khi Ô N4 thay đổi (tính toán hoặc nhập tay)
     Private _lastNktcDate As Double = 0
 
-    Private Sub Application_SheetCalculate(ByVal sh As Object)
+    Private Sub Application_SheetCalculate(ByVal sh As Object) Handles Application.SheetCalculate
         Try
             Dim ws = TryCast(sh, Worksheet)
             If ws Is Nothing OrElse ws.Name <> "NKTC" Then Return
@@ -343,7 +343,7 @@ Public NotInheritable Class ThisAddIn
         End If
     End Sub
 
-    Private Sub Application_SheetChange(ByVal sh As Object, ByVal target As Microsoft.Office.Interop.Excel.Range)
+    Private Sub Application_SheetChange(ByVal sh As Object, ByVal target As Microsoft.Office.Interop.Excel.Range) Handles Application.SheetChange
         Try
             Dim ws = TryCast(sh, Worksheet)
             If ws Is Nothing OrElse ws.Name <> "NKTC" Then Return
