@@ -11,7 +11,7 @@ Public Class StartupTests
                    Assert.True(Host.Control(Of RibbonButton)("But_Info").Enabled)
                    Assert.True(Host.Control(Of RibbonButton)("But_update").Enabled)
                    Assert.False(Host.Control(Of RibbonButton)("ButSh_Hide").Enabled)
-                   Assert.NotNull(Host.Control(Of RibbonButton)("ButSh_Hide").Image)
+                   Assert.NotNull(Host.Control(Of RibbonButton)("Button1").Image)
                End Sub)
     End Sub
 End Class

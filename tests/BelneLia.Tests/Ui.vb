@@ -6,6 +6,8 @@ Imports System.Windows.Forms
 ''' the modal windows a job opens as a user would: each queued answer acts on the next modal window
 ''' that shows; a window with no queued answer is cancelled.
 ''' </summary>
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Module Ui
     Private _thread As Thread
     Private _invoker As Control
@@ -67,7 +69,7 @@ Public Module Ui
     End Sub
 
     Private Sub EnsureThread()
-        If _thread IsNot Nothing Then Return
+        If _invoker IsNot Nothing Then Return
         Dim ready As New ManualResetEvent(False)
         _thread = New Thread(Sub()
                                  _invoker = New Control()
@@ -89,7 +91,9 @@ Public Module Ui
         For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
             If Not f.Modal OrElse Not f.Visible OrElse Handled.Contains(f) Then Continue For
             Handled.Add(f)
-            Shown.Add(f.Text & ": " & String.Join(" ", AllControls(f).Select(Function(c) c.Text)))
+            ' Mono's message box draws its text instead of holding it in a control.
+            Dim message = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            Shown.Add(f.Text & ": " & If(message?.GetValue(f), "") & " " & String.Join(" ", AllControls(f).Select(Function(c) c.Text)))
             Dim act As Action(Of Form) = Nothing
             SyncLock Answers
                 If Answers.Count > 0 Then act = Answers.Dequeue()
