@@ -99,13 +99,3 @@ Partial Friend NotInheritable Class CopilotHost
         Throw New NotImplementedException()
     End Sub
 End Class
-
-' [I]
-Partial Friend Class Frm_SendMail
-    Inherits Form
-    Friend Shared ReadOnly Property Instance As Frm_SendMail
-        Get
-            Throw New NotImplementedException()
-        End Get
-    End Property
-End Class

@@ -190,9 +190,9 @@ Public Class EmailBatchEngine
                                                    ' included. The handler does not inspect
                                                    ' cancellation or errors, so it reports the same way
                                                    ' after either.
-                                                   Dim sent = rows.Count(Function(r) r.Status = EmailRowStatus.Sent)
-                                                   Dim fail = rows.Count(Function(r) r.Status = EmailRowStatus.Failed)
-                                                   Dim skip = rows.Count(Function(r) r.Status = EmailRowStatus.Skipped)
+                                                   Dim sent = rows.AsEnumerable().Count(Function(r) r.Status = EmailRowStatus.Sent)
+                                                   Dim fail = rows.AsEnumerable().Count(Function(r) r.Status = EmailRowStatus.Failed)
+                                                   Dim skip = rows.AsEnumerable().Count(Function(r) r.Status = EmailRowStatus.Skipped)
                                                    RaiseEvent BatchCompleted(sent, fail, skip)
                                                End Sub
 

@@ -53,7 +53,7 @@ Public Module EmailLogHelper
                 Case EmailRowStatus.Skipped
                     cell.Interior.Color = RGB(255, 235, 156)
                     cell.Font.Color = RGB(156, 87, 0)
-                ' Pending clears the fill and font colour, so colours from an earlier run do not
+                ' Idle clears the fill and font colour, so colours from an earlier run do not
                 ' stay on the cell.
                 Case Else
                     cell.Interior.ColorIndex = Excel.XlColorIndex.xlColorIndexNone
@@ -148,7 +148,7 @@ Public Module EmailLogHelper
 
                 ' Màu nền theo status
                 Dim rowRange As Excel.Range = ws.Range(ws.Cells(targetRow, 1), ws.Cells(targetRow, 6))
-                ' Pending rows get no fill.
+                ' Idle rows get no fill.
                 Select Case r.Status
                     Case EmailRowStatus.Sent
                         rowRange.Interior.Color = RGB(235, 251, 238)
@@ -168,13 +168,13 @@ Public Module EmailLogHelper
     ''' Trả về thông tin thống kê: tổng, success, failed, skipped.
     ''' </summary>
     Public Function SummaryText(rows As List(Of EmailRow)) As String
-        ' Pending rows count in the total but in none of the three groups, so the three counts can
+        ' Idle rows count in the total but in none of the three groups, so the three counts can
         ' add up to less than the total.
         If rows Is Nothing Then Return ""
         Dim total = rows.Count
-        Dim ok = rows.Count(Function(r) r.Status = EmailRowStatus.Sent)
-        Dim fail = rows.Count(Function(r) r.Status = EmailRowStatus.Failed)
-        Dim skip = rows.Count(Function(r) r.Status = EmailRowStatus.Skipped)
+        Dim ok = rows.AsEnumerable().Count(Function(r) r.Status = EmailRowStatus.Sent)
+        Dim fail = rows.AsEnumerable().Count(Function(r) r.Status = EmailRowStatus.Failed)
+        Dim skip = rows.AsEnumerable().Count(Function(r) r.Status = EmailRowStatus.Skipped)
         Return $"Tổng: {total} | ✅ Đã gửi: {ok} | ❌ Lỗi: {fail} | ⏭️ Bỏ qua: {skip}"
     End Function
 

@@ -127,17 +127,17 @@ Namespace Email
                 Return SendResult.Fail(toEmail, $"Outlook lỗi: {ex.Message}")
             Finally
                 ' Releases the item's COM reference on both success and failure.
-                If mailItem IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(mailItem)
+                If mailItem IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(mailItem) Then Runtime.InteropServices.Marshal.ReleaseComObject(mailItem)
             End Try
         End Function
 
         ''' <summary>
-        ''' Prefers a running Outlook and only starts a new instance as a fallback. Nothing means
-        ''' both attempts failed.
+        ''' CreateObject returns the running Outlook (a single-instance server) or starts one. Nothing
+        ''' means both attempts failed.
         ''' </summary>
         Private Shared Function GetOrCreateOutlook() As Object
             Try
-                Return Runtime.InteropServices.Marshal.GetActiveObject("Outlook.Application")
+                Return CreateObject("Outlook.Application")
             Catch ex As Exception
                 ' Late-bind COM: dùng Activator với progID
                 Try
