@@ -51,10 +51,12 @@ Public Class I_MailTests
         Try
             Ui.Run(Sub()
                        Dim wb = Host.NewBook({"Tên", "Email"}, {"An", "an@x.vn"}, {"Bình", "binh@x.vn"}, {"Chi", "chi@x.vn"})
+                       Dim shown = Ui.Shown.Count
                        ' The licence lock disables the button: its handler runs as a click would.
                        Host.Ribbon().GetType().GetMethod("But_SendMail_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Host.Ribbon(), {Nothing, Nothing})
                        Dim f = Frm_SendMail.Instance
                        Assert.True(f.Visible)
+                       Assert.Equal(shown, Ui.Shown.Count) ' no other dialog opens with it
                        Assert.Equal("Email", f.cboEmailCol.Text)
                        f.txtSubject.Text = "Hello {Tên}"
                        f.txtBody.Text = "Dear {Tên}"
