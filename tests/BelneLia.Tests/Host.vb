@@ -60,8 +60,10 @@ Public Module Host
         Return Nothing
     End Function
 
-    ''' <summary>Clicks a ribbon button as the user does, whether or not the licence lock disabled it.</summary>
+    ''' <summary>Raises a ribbon control's Click as a click does, whether or not the licence lock disabled it.</summary>
     Public Sub Click(name As String)
-        Control(Of RibbonButton)(name).PerformClick()
+        Dim ctrl = Control(Of RibbonControl)(name)
+        Dim handlers = CType(ctrl.GetType().GetField("ClickEvent", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(ctrl), [Delegate])
+        handlers?.DynamicInvoke(ctrl, New RibbonControlEventArgs(ctrl))
     End Sub
 End Module
