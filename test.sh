@@ -12,6 +12,7 @@ PROJECTS=(
   001_BriviVia/src/BriviVia.csproj
   stubs/Vsto/Vsto.vbproj
   002_BelneLia/src/BelneLia.vbproj
+  stubs/ExcelHost/ExcelHost.vbproj
 )
 # Test projects: built, then their assemblies run.
 TESTS=(
