@@ -52,8 +52,7 @@ Public Class I_MailTests
             Ui.Run(Sub()
                        Dim wb = Host.NewBook({"Tên", "Email"}, {"An", "an@x.vn"}, {"Bình", "binh@x.vn"}, {"Chi", "chi@x.vn"})
                        Dim shown = Ui.Shown.Count
-                       ' The licence lock disables the button: its handler runs as a click would.
-                       Host.Ribbon().GetType().GetMethod("But_SendMail_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Host.Ribbon(), {Nothing, Nothing})
+                       Host.Click("But_SendMail")
                        Dim f = Frm_SendMail.Instance
                        Assert.True(f.Visible)
                        Assert.Equal(shown, Ui.Shown.Count) ' no other dialog opens with it
