@@ -41,4 +41,43 @@ Partial Friend NotInheritable Class MySettings
             Return defaultInstance
         End Get
     End Property
+    <Global.System.Configuration.UserScopedSettingAttribute(), _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+     Global.System.Configuration.DefaultSettingValueAttribute("")> _
+    Public Property UpdateBaseUrl() As String
+        Get
+            Return CType(Me("UpdateBaseUrl"), String)
+        End Get
+        Set
+            Me("UpdateBaseUrl") = value
+        End Set
+    End Property
+
+    <Global.System.Configuration.UserScopedSettingAttribute(), _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+     Global.System.Configuration.DefaultSettingValueAttribute("2000-01-01")> _
+    Public Property UpdateRemindAfter() As Date
+        Get
+            Return CType(Me("UpdateRemindAfter"), Date)
+        End Get
+        Set
+            Me("UpdateRemindAfter") = value
+        End Set
+    End Property
 End Class
+
+Namespace My
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(), _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()> _
+    Friend Module MySettingsProperty
+
+        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")> _
+        Friend ReadOnly Property Settings() As Global.BelneLia.MySettings
+            Get
+                Return Global.BelneLia.MySettings.Default
+            End Get
+        End Property
+    End Module
+End Namespace

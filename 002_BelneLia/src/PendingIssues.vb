@@ -83,13 +83,6 @@ Partial Friend Class Frm_Inhangloat
     End Property
 End Class
 
-' [G]
-Partial Public NotInheritable Class UpdateService
-    Public Shared Sub CheckForUpdates(silent As Boolean)
-        Throw New NotImplementedException()
-    End Sub
-End Class
-
 ' [H]
 Partial Friend Class Frm_AiSettings
     Inherits Form
