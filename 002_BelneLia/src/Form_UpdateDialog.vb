@@ -49,6 +49,17 @@ Friend Class Form_UpdateDialog
         ApplyUpdateInfo()
     End Sub
 
+    ''' <summary>
+    ''' The screen's DPI. Mono's WinForms has no Control.DeviceDpi (the dialog would not open).
+    ''' </summary>
+    Private Shadows ReadOnly Property DeviceDpi As Integer
+        Get
+            Using g = Graphics.FromHwnd(IntPtr.Zero)
+                Return CInt(g.DpiX)
+            End Using
+        End Get
+    End Property
+
     Private Function ScaleUi(px As Integer) As Integer
         Dim dpi As Integer = If(Me.DeviceDpi > 0, Me.DeviceDpi, 96)
         Return CInt((px * dpi) / 96.0)
@@ -274,6 +285,8 @@ Friend Class Form_UpdateDialog
             lblReleaseTitle.Text = _updateInfo.Title
         End If
 
+        ' Mono's RichTextBox fails on showing text added before its window exists, so it is made first.
+        Dim notesHandle As IntPtr = rtbNotes.Handle
         rtbNotes.Clear()
         If _updateInfo.ReleaseNotes IsNot Nothing AndAlso _updateInfo.ReleaseNotes.Count > 0 Then
             For Each note As String In _updateInfo.ReleaseNotes
