@@ -116,10 +116,16 @@ Partial Public NotInheritable Class UpdateService
     End Sub
 
     ''' <summary>
-    ''' Starts the downloaded installer, then restarts Excel.
+    ''' Starts the downloaded installer, then restarts Excel; an installer that can't start (refused
+    ''' elevation, not a program) is told and Excel stays.
     ''' </summary>
     Public Shared Sub ExecuteInstallerAndRestartExcel(installerPath As String)
-        Process.Start(New ProcessStartInfo(installerPath) With {.UseShellExecute = True})
+        Try
+            Process.Start(New ProcessStartInfo(installerPath) With {.UseShellExecute = True})
+        Catch ex As ComponentModel.Win32Exception
+            MessageBox.Show("Không thể chạy bộ cài: " & ex.Message, "Cập nhật", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return
+        End Try
         RestartExcelApplication()
     End Sub
 

@@ -120,6 +120,12 @@ Public Class G_UpdateTests
                                Assert.Equal({expected}, server.Requests)
                                Assert.True(Buttons(dlg).Any(Function(b) b.Text.Contains("Cài đặt & Khởi động lại")))
                                Assert.True(File.Exists(Path.Combine(Path.GetTempPath(), "AlviVex_Update", expected)))
+                               If c(1) = "" Then
+                                   ' The file is no program: its start fails, is told, and Excel stays.
+                                   Buttons(dlg).Single(Function(b) b.Text.Contains("Cài đặt")).PerformClick()
+                                   Assert.Contains("Không thể chạy bộ cài", Ui.Shown.Last())
+                                   Assert.NotEqual(0, Host.App().Workbooks.Count)
+                               End If
                            End Using
                        Next
                    End Using
