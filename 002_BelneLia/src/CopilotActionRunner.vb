@@ -292,8 +292,9 @@ Friend NotInheritable Class CopilotActionRunner
     End Function
 
     Friend Shared Function NormalizeAddress(address As String, sheetName As String) As String
-        ' Dollar signs and blanks are dropped first, so " $A$1 : $B$2 " becomes "A1:B2".
-        Dim value = (If(address, "")).Trim().Replace("$", "").Replace(" ", "")
+        ' Dollar signs are dropped first and blanks once the sheet part is split off (sheet names may
+        ' hold blanks), so " $A$1 : $B$2 " becomes "A1:B2".
+        Dim value = (If(address, "")).Trim().Replace("$", "")
         If value.Length = 0 Then Throw New InvalidOperationException("Thiếu địa chỉ ô.")
         RejectExternal(value)
 
@@ -309,6 +310,7 @@ Friend NotInheritable Class CopilotActionRunner
                 Throw New InvalidOperationException("Địa chỉ không được trỏ sang sheet khác.")
             End If
         End If
+        value = value.Replace(" ", "")
 
         ' Only one cell or a two-corner range passes; names, whole columns like "A:A" and whole
         ' rows like "1:1" are rejected.

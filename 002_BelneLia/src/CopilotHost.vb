@@ -2,6 +2,7 @@ Imports System.Drawing
 Imports System.IO
 Imports System.Threading
 Imports System.Windows.Forms
+Imports Windows = System.Windows
 Imports Microsoft.Office.Core
 Imports Microsoft.Office.Interop.Excel
 Imports Microsoft.Office.Tools

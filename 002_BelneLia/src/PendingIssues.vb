@@ -90,16 +90,6 @@ Partial Public NotInheritable Class UpdateService
     End Sub
 End Class
 
-' [H]
-Partial Friend Class Frm_AiSettings
-    Inherits Form
-End Class
-Partial Friend NotInheritable Class CopilotHost
-    Friend Shared Sub Toggle()
-        Throw New NotImplementedException()
-    End Sub
-End Class
-
 ' [I]
 Partial Friend Class Frm_SendMail
     Inherits Form

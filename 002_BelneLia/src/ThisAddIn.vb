@@ -359,9 +359,10 @@ Public NotInheritable Class ThisAddIn
         ' resolve while it runs.
         AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf CurrentDomain_AssemblyResolve
         LoadExcelDnaAddIn()
+        CopilotHost.SchedulePrewarm()
     End Sub
     Private Sub ThisAddIn_Shutdown() Handles Me.Shutdown
-
+        CopilotHost.Shutdown()
     End Sub
 
     <Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>

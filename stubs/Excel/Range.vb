@@ -309,6 +309,11 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>A 2-D array fills cell by cell, anything else goes to every cell; "=..." text becomes a formula.</summary>
         Private Sub SetCells(v As Object, r1c1 As Boolean)
             Dim arr = TryCast(v, Array)
+            If arr Is Nothing AndAlso Not r1c1 AndAlso Count > 1 AndAlso TypeOf v Is String AndAlso CStr(v).StartsWith("=") AndAlso CStr(v).Length > 1 Then
+                ' One A1 formula over several cells is filled relatively, as Excel does.
+                Worksheet.Xl.Cell(A(0), A(1)).FormulaA1 = CStr(v).Substring(1)
+                v = "=" & Worksheet.Xl.Cell(A(0), A(1)).FormulaR1C1 : r1c1 = True
+            End If
             For r = A(0) To A(2)
                 For c = A(1) To A(3)
                     Dim x = v

@@ -58,12 +58,11 @@ Namespace Microsoft.Office.Interop.Excel
         End Sub
 
         Public Sub Save()
-            Xl.SaveAs(FullName)
+            SaveXl(FullName)
         End Sub
 
         Public Sub SaveAs(Filename As Object, ParamArray Rest() As Object)
-            FullName = IO.Path.GetFullPath(CStr(Filename))
-            Xl.SaveAs(FullName)
+            SaveXl(IO.Path.GetFullPath(CStr(Filename)))
         End Sub
 
         Public Sub Close(Optional SaveChanges As Object = Nothing, Optional Filename As Object = Nothing)
