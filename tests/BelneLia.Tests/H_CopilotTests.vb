@@ -103,7 +103,6 @@ Public Class H_CopilotTests
                                  Ui.Press(f, DialogResult.OK)
                              End Sub)
                    Host.Click("But_AiConfig")
-                   Console.WriteLine("DBG " & String.Join(" // ", Ui.Shown))
                    Dim s = AiConfig.Load()
                    Assert.Equal({"OpenAI", "gpt-test", "", "30"}, {s.Provider, s.Model, s.BaseUrl, CStr(s.TimeoutSeconds)})
                    Assert.Equal("sk-secret", s.GetApiKey())
