@@ -80,11 +80,19 @@ Public Class H_CopilotTests
                    ' The signature changes with the selection, so a new suggestion is due.
                    CType(wb.Worksheets(1), XL.Worksheet).Range("A1").Select()
                    Assert.NotEqual(ctx.Signature, CopilotContext.Capture(Host.App()).Signature)
-                   ' The page's switch turns auto-suggest on; the request itself waits behind the lock.
-                   Dim pane As New Ctrl_CopilotPane()
+                   ' The page's switch turns auto-suggest on; a selection change then schedules a suggestion
+                   ' (1 s debounce); the request itself waits behind the lock.
+                   Dim taskPane = CType(H_Rig.Field(H_Rig.CallShared(GetType(CopilotHost), "Ensure", Host.App().ActiveWindow), "Pane"), CustomTaskPane)
+                   taskPane.Visible = True
+                   Dim pane = CType(taskPane.Control, Ctrl_CopilotPane)
                    Dim page = H_Rig.Page(pane)
                    page.SendFromPage("{""type"":""toggleSuggest"",""on"":true}")
                    Assert.True(pane.AutoSuggest)
+                   Dim timer = CType(GetType(CopilotHost).GetField("_timer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Timer)
+                   timer.Stop()
+                   CType(wb.Worksheets(1), XL.Worksheet).Range("B2").Select()
+                   Assert.True(timer.Enabled)
+                   Assert.Equal(1000, timer.Interval)
                    Assert.False(pane.BeginSuggest(ctx))
                End Sub)
     End Sub
