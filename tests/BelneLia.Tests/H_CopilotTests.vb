@@ -22,6 +22,10 @@ Public Class H_CopilotTests
                    page.SendFromPage("{""type"":""ready""}")
                    Dim boot = H_Rig.Posted(page, "boot")
                    Assert.Contains("""hasKey"":true,""locked"":true,""suggestOn"":false", boot)
+                   ' The page's settings button opens Cấu hình AI, then boots the page again.
+                   page.SendFromPage("{""type"":""openSettings""}")
+                   Assert.StartsWith("Cấu hình AI:", Ui.Shown.Last())
+                   Assert.Equal(2, CType(page.PageMessages, List(Of String)).Where(Function(m) m.Contains("""type"":""boot""")).Count())
                    ' Asking from the page, and the ribbon's toggle, stay behind the licence lock.
                    page.SendFromPage("{""type"":""send"",""text"":""hi""}")
                    Assert.Contains("Add-in đang bị khóa.", H_Rig.Posted(page, "error"))
@@ -56,12 +60,16 @@ Public Class H_CopilotTests
                    Assert.Equal({"user", "assistant", "user", "assistant"}, loaded.Messages.Select(Function(m) m.Role))
                    Assert.Equal("nữa", loaded.Messages(2).Content)
 
-                   ' The pane shows the saved history when its page is ready; "clear" empties it.
-                   Dim pane As New Ctrl_CopilotPane()
-                   pane.Bind(wb2.Windows(1))
-                   Dim page = H_Rig.Page(pane)
+                   ' The window's pane shows the saved history when its page is ready, reloads it when the
+                   ' window is activated again, and "clear" empties it.
+                   Dim slot = H_Rig.CallShared(GetType(CopilotHost), "Ensure", wb2.Windows(1))
+                   Dim page = H_Rig.Page(CType(H_Rig.Field(slot, "Control"), Ctrl_CopilotPane))
                    page.SendFromPage("{""type"":""ready""}")
                    Assert.Contains("Tổng vùng B2:B3: 7", H_Rig.Posted(page, "history"))
+                   CopilotChatStore.Save(wb2, {New AiChatMessage With {.Role = "user", .Content = "from another pane"}})
+                   Host.NewBook()
+                   wb2.Activate()
+                   Assert.Contains("from another pane", H_Rig.Posted(page, "history"))
                    page.SendFromPage("{""type"":""clear""}")
                    Assert.Contains("""items"":[]", H_Rig.Posted(page, "history"))
                    Assert.Empty(CopilotChatStore.Load(wb2).Messages)
