@@ -1,4 +1,4 @@
-#!/usr/bin/env python3
+# Stand-in for an OpenAI-compatible AI service (chat completions), local on 127.0.0.1.
 """Stand-in for an OpenAI-compatible AI service (chat completions) for the Copilot pane.
 
 Usage: python3 ai_server.py PORT   (listens on 127.0.0.1:PORT; POST .../chat/completions)
