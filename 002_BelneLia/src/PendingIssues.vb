@@ -83,16 +83,6 @@ Partial Friend Class Frm_Inhangloat
     End Property
 End Class
 
-' [H]
-Partial Friend Class Frm_AiSettings
-    Inherits Form
-End Class
-Partial Friend NotInheritable Class CopilotHost
-    Friend Shared Sub Toggle()
-        Throw New NotImplementedException()
-    End Sub
-End Class
-
 ' [I]
 Partial Friend Class Frm_SendMail
     Inherits Form

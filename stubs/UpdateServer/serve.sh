@@ -6,7 +6,7 @@
 # Mono keeps user settings in ~/.local/share/<company>/<exe>_Url_<sha1 of file://exe>/user.config.
 set -e
 here="$(cd "$(dirname "$0")/../.." && pwd)"
-port="${1:-8765}"
+port="${1:-8780}"
 version="${2:-9.9.0}"
 url="http://127.0.0.1:$port/"
 dir="$(mktemp -d)"
