@@ -82,20 +82,3 @@ Partial Friend Class Frm_Inhangloat
         End Get
     End Property
 End Class
-
-' [G]
-Partial Public NotInheritable Class UpdateService
-    Public Shared Sub CheckForUpdates(silent As Boolean)
-        Throw New NotImplementedException()
-    End Sub
-End Class
-
-' [H]
-Partial Friend Class Frm_AiSettings
-    Inherits Form
-End Class
-Partial Friend NotInheritable Class CopilotHost
-    Friend Shared Sub Toggle()
-        Throw New NotImplementedException()
-    End Sub
-End Class
