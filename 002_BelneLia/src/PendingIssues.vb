@@ -1,21 +1,6 @@
 ' Compile-only declarations of classes that open issues bring. Each issue deletes its block when its
 ' real classes (or its files, now outside the build) come in; nothing here is called by a job.
 
-' [C]
-Partial Friend NotInheritable Class HolidayCheckHelper
-    Friend Shared Sub Run(app As Excel.Application)
-        Throw New NotImplementedException()
-    End Sub
-End Class
-Partial Friend Class FrmNameManager
-    Inherits Form
-    Friend Shared ReadOnly Property Instance As FrmNameManager
-        Get
-            Throw New NotImplementedException()
-        End Get
-    End Property
-End Class
-
 ' [D]
 Partial Public Class Frm_Config
     Inherits Form
