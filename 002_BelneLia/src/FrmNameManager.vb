@@ -58,8 +58,8 @@ Friend Class FrmNameManager
         End Get
     End Property
 
-    Protected Overrides Sub OnShown(e As EventArgs)
-        MyBase.OnShown(e)
+    Protected Overrides Sub OnLoad(e As EventArgs)
+        MyBase.OnLoad(e)
         LoadNames()
     End Sub
 

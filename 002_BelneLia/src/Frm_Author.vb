@@ -72,11 +72,17 @@ Public Class Frm_Author
         FitFormToContent()
     End Sub
 
-    Private Sub Frm_Author_DpiChanged(sender As Object, e As DpiChangedEventArgs) Handles Me.DpiChanged
-        ' Moving to a monitor with a different DPI changes every ScaleUi result, so the size is
-        ' fitted again.
-        FitFormToContent()
-    End Sub
+    ''' <summary>
+    ''' The screen's DPI. Mono's WinForms has no Control.DeviceDpi nor DpiChanged event (the form
+    ''' would not load), so the DPI is read from the screen and fitted once, on Load.
+    ''' </summary>
+    Private Shadows ReadOnly Property DeviceDpi As Integer
+        Get
+            Using g = Graphics.FromHwnd(IntPtr.Zero)
+                Return CInt(g.DpiX)
+            End Using
+        End Get
+    End Property
 
     Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
         ' Only the cached form clears the shared field. A separately created Frm_Author closing

@@ -418,8 +418,9 @@ Partial Public Class Main
             For i = 1 To numRows
                 For j = 1 To numCols
                     Dim f = TryCast(formulas.GetValue(i, j), String)
-                    ' Cells whose formula text starts with "=" are not passed to transform.
-                    If f IsNot Nothing AndAlso f.StartsWith("=", StringComparison.Ordinal) Then Continue For
+                    ' Cells whose formula text starts with "=" are not passed to transform; their
+                    ' formula goes back in the array, so writing it back keeps them formulas.
+                    If f IsNot Nothing AndAlso f.StartsWith("=", StringComparison.Ordinal) Then vals.SetValue(f, i, j) : Continue For
                     Dim cellValue = vals.GetValue(i, j)
                     If cellValue Is Nothing Then Continue For
                     Dim original = cellValue.ToString()
