@@ -56,7 +56,7 @@ Public Class C_UtilityTests
                    Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "C_cap.png")
                    IO.File.Delete(path)
                    Ui.Answer(Sub(f As Form)
-                                 Ui.AllControls(f).OfType(Of ComboBox)().First().Text = path
+                                 Ui.AllControls(f).OfType(Of ComboBox)().First(Function(c) c.DropDownStyle <> ComboBoxStyle.DropDownList).Text = path
                                  Ui.AllControls(f).OfType(Of Button)().First(Function(b) b.Text.Contains("Save")).PerformClick()
                              End Sub)
                    C_Helpers.Click("But_Cap")
