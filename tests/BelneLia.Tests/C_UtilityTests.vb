@@ -14,10 +14,10 @@ Public Class C_UtilityTests
                    Dim ws = Sheet1(Host.NewBook(New Object() {#6/1/2024#}, New Object() {#6/2/2024#}, New Object() {#6/3/2024#}, New Object() {"8/6/2024"}))
                    ws.Range("A1:A4").Select()
                    Ui.AnswerWith(DialogResult.OK)
-                   C_Helpers.Click("But_EndW")
+                   Host.Click("But_EndW")
                    Assert.Equal({"Thứ 7", "Chủ nhật", Nothing, "Thứ 7"}, {"A1", "A2", "A3", "A4"}.Select(Function(a) Note(ws, a)).ToArray())
                    Ui.AnswerWith(DialogResult.OK)
-                   C_Helpers.Click("But_EndW") ' again: old comments are cleared first
+                   Host.Click("But_EndW") ' again: old comments are cleared first
                    Assert.Equal("Thứ 7", Note(ws, "A1"))
                End Sub)
     End Sub
@@ -33,7 +33,7 @@ Public Class C_UtilityTests
                    ws.Range("A:A").Select()
                    Ui.AnswerWith(DialogResult.OK)
                    Reply("C1:D3")
-                   C_Helpers.Click("But_Holiday")
+                   Host.Click("But_Holiday")
                    Assert.Equal({"Quốc khánh (dòng 2 bảng lễ)", Nothing, "Quốc tế lao động (dòng 3 bảng lễ)", Nothing},
                                 {"A1", "A2", "A3", "A4"}.Select(Function(a) Note(ws, a)).ToArray())
                    Assert.Equal("$A$1,$A$3", CType(app.Selection, Range).Address)
@@ -41,11 +41,11 @@ Public Class C_UtilityTests
 
                    ws.Range("A2").Select()
                    Ui.AnswerWith(DialogResult.OK)
-                   C_Helpers.Click("But_Holiday") ' the Name is kept: no table asked
+                   Host.Click("But_Holiday") ' the Name is kept: no table asked
                    Assert.Contains("Không có ngày nào", LastShown())
                    wb.Names.Item(HolidayCheckHelper.TableName).Delete()
                    Ui.AnswerWith(DialogResult.OK)
-                   C_Helpers.Click("But_Holiday") ' table asked again; cancelled
+                   Host.Click("But_Holiday") ' table asked again; cancelled
                    Assert.StartsWith("Bảng ngày lễ", LastShown())
                End Sub)
     End Sub
@@ -59,7 +59,7 @@ Public Class C_UtilityTests
                                  Ui.AllControls(f).OfType(Of ComboBox)().First(Function(c) c.DropDownStyle <> ComboBoxStyle.DropDownList).Text = path
                                  Ui.AllControls(f).OfType(Of Button)().First(Function(b) b.Text.Contains("Save")).PerformClick()
                              End Sub)
-                   C_Helpers.Click("But_Cap")
+                   Host.Click("But_Cap")
                    Using img = Drawing.Image.FromFile(path)
                        Assert.Equal(Screen.PrimaryScreen.WorkingArea.Size, img.Size)
                    End Using
@@ -78,7 +78,7 @@ Public Class C_UtilityTests
                                  c.But_OK.PerformClick()
                                  c.Close()
                              End Sub)
-                   C_Helpers.Click("But_ConvertFont")
+                   Host.Click("But_ConvertFont")
                    Assert.Equal("Vieät Nam", ws.Range("A1").Value)
                    Assert.Equal("=""Hà""", ws.Range("B1").Formula)
                    Assert.Equal("VNI-times", ws.Range("A1").Font.Name)
@@ -107,10 +107,10 @@ Public Class C_UtilityTests
                    Dim ws = Sheet1(Host.NewBook(New Object() {1}, New Object() {2}, New Object() {3}, New Object() {4}, New Object() {5}))
                    ws.Range("4:4").Hidden = True
                    Reply("A1") : Reply("1, 3-4") : Reply("B1") : Reply("x")
-                   C_Helpers.Click("But_Fill")
+                   Host.Click("But_Fill")
                    Assert.Equal({"x", Nothing, "x", Nothing, Nothing}, {1, 2, 3, 4, 5}.Select(Function(r) ws.Cells(r, 2).Value).ToArray())
                    Assert.Equal("Hoàn thành! Đã cập nhật 2 dòng.", Host.App().StatusBar)
-                   C_Helpers.Click("But_Fill") ' cancelled at the first question
+                   Host.Click("But_Fill") ' cancelled at the first question
                    Assert.StartsWith("Chọn vùng:  Chọn cột 1", LastShown())
                End Sub)
     End Sub
@@ -118,7 +118,7 @@ Public Class C_UtilityTests
     <Fact>
     Public Sub Author_shows_version_and_contacts()
         Ui.Run(Sub()
-                   C_Helpers.Click("But_Info")
+                   Host.Click("But_Info")
                    Dim f = Frm_Author.Instance
                    Assert.True(f.Visible)
                    Dim texts = String.Join("|", Ui.AllControls(f).Select(Function(c) c.Text))
