@@ -236,7 +236,9 @@ Public Class Frm_Author
         pnlHeader.Controls.Add(lblTagline)
         pnlHeader.Controls.Add(pillPanel)
 
-        pnlBody = New Panel() With {.Dock = DockStyle.Fill, .BackColor = Surface, .AutoScroll = True}
+        ' Built at the form's design width, so the right-anchored cards keep their 24-pixel margin
+        ' (on a panel of the default 200 pixels they would grow by the difference once docked).
+        pnlBody = New Panel() With {.Dock = DockStyle.Fill, .BackColor = Surface, .AutoScroll = True, .Width = FormWidth}
 
         ' Rows are stacked in design pixels. Each row advances by the card height plus a gap, and
         ' the rows end at rowY = 440, giving cardBottomY = 464.

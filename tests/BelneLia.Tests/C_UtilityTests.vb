@@ -124,6 +124,7 @@ Public Class C_UtilityTests
                    Dim texts = String.Join("|", Ui.AllControls(f).Select(Function(c) c.Text))
                    Assert.Contains(UpdateService.GetDisplayVersion(), texts)
                    Assert.Contains("contact@author.example", texts)
+                   Assert.All(Ui.AllControls(f).OfType(Of Button)(), Sub(b) Assert.InRange(f.RectangleToClient(b.RectangleToScreen(b.ClientRectangle)).Right, 0, f.ClientSize.Width))
                    f.Close()
                    Assert.NotSame(f, Frm_Author.Instance)
                End Sub)
