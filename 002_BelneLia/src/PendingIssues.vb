@@ -39,19 +39,6 @@ Partial Public Class KqtnExportHelper
     End Sub
 End Class
 
-' [E]
-Partial Public Class NhatKyThiCongHelper
-    Public Sub RunSmartExport(app As Excel.Application)
-        Throw New NotImplementedException()
-    End Sub
-    Public Shared Sub FillNktcFormFromKqSheet(app As Excel.Application)
-        Throw New NotImplementedException()
-    End Sub
-    Public Shared Sub FillNktcFormForDate(app As Excel.Application, ws As Excel.Worksheet, d As Date)
-        Throw New NotImplementedException()
-    End Sub
-End Class
-
 ' [F]
 Partial Public Class KcsExportService
     Public Shared Function LoadConfig(wb As Excel.Workbook) As ConfigData
