@@ -598,11 +598,11 @@ Public Class ModuleDM
     Private Const DataStartRow As Integer = 6
 
     Private Sub FillNtcvDates(wsDich As Worksheet, lastRow As Integer, ntcvLabel As String)
-        ' For each row whose label is the NTCV text, column C goes to column H two rows up, which
-        ' is the item row. Starting at row 7 keeps r - 2 at or above row 5.
+        ' For each row whose label is the NTCV text, its date in column D goes to column H two
+        ' rows up, which is the item row. Starting at row 7 keeps r - 2 at or above row 5.
         For r = DataStartRow + 1 To lastRow
             If Convert.ToString(wsDich.Cells(r, 2).Value) = ntcvLabel Then
-                wsDich.Cells(r - 2, 8).Value = wsDich.Cells(r, 3).Value
+                wsDich.Cells(r - 2, 8).Value = wsDich.Cells(r, 4).Value
             End If
         Next
     End Sub

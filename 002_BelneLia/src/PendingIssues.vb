@@ -16,29 +16,6 @@ Partial Friend Class FrmNameManager
     End Property
 End Class
 
-' [D]
-Partial Public Class Frm_Config
-    Inherits Form
-    Public Sub New(Optional workbook As Excel.Workbook = Nothing, Optional feature As String = "Dữ liệu chung")
-        Throw New NotImplementedException()
-    End Sub
-End Class
-Partial Public Class WorkbookConfig
-    Friend Shared Function Require(wb As Excel.Workbook, feature As String) As WorkbookConfig
-        Throw New NotImplementedException()
-    End Function
-End Class
-Partial Public Class ModuleDM
-    Public Sub TaoDanhMuc(xlApp As Excel.Application)
-        Throw New NotImplementedException()
-    End Sub
-End Class
-Partial Public Class KqtnExportHelper
-    Public Sub RunExport(app As Excel.Application)
-        Throw New NotImplementedException()
-    End Sub
-End Class
-
 ' [E]
 Partial Public Class NhatKyThiCongHelper
     Public Sub RunSmartExport(app As Excel.Application)
@@ -54,6 +31,18 @@ End Class
 
 ' [F]
 Partial Public Class KcsExportService
+    ' Copied from KcsExportService.vb for WorkbookConfig / KCS2ConfigHelper until that file comes in.
+    Friend Shared Function TryExtractRowNumber(ByVal input As String, ByRef rowNumber As Integer) As Boolean
+        rowNumber = 0
+        Dim s As String = (If(input, String.Empty)).Trim()
+        If String.IsNullOrWhiteSpace(s) Then Return False
+        If Integer.TryParse(s, rowNumber) Then Return rowNumber > 0
+        Dim m = System.Text.RegularExpressions.Regex.Match(s, "\$?[A-Za-z]+\$?(\d+)")
+        If m.Success AndAlso Integer.TryParse(m.Groups(1).Value, rowNumber) Then Return rowNumber > 0
+        m = System.Text.RegularExpressions.Regex.Match(s, "\$?(\d+)")
+        If m.Success AndAlso Integer.TryParse(m.Groups(1).Value, rowNumber) Then Return rowNumber > 0
+        Return False
+    End Function
     Public Shared Function LoadConfig(wb As Excel.Workbook) As ConfigData
         Throw New NotImplementedException()
     End Function

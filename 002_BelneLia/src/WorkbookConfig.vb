@@ -309,7 +309,7 @@ Friend NotInheritable Class WorkbookConfig
 
             Dim printDmhs As Excel.Name = Nothing
             Try
-                printDmhs = wb.Names.Cast(Of Object)().ElementAtOrDefault("Print_DMHS")
+                printDmhs = wb.Names.Item("Print_DMHS")
             Catch ex As Exception
             End Try
             ' If EnsurePrintDmhsNamedRange reports failure, its status message is thrown, and the

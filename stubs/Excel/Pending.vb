@@ -6,29 +6,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public Function InchesToPoints(Inches As Double) As Double
             Throw New NotImplementedException()
         End Function
-        Public Function InputBox(Prompt As String, Optional Title As Object = Nothing, Optional [Default] As Object = Nothing, Optional Left As Object = Nothing, Optional Top As Object = Nothing, Optional HelpFile As Object = Nothing, Optional HelpContextID As Object = Nothing, Optional Type As Object = Nothing) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public ReadOnly Property WorksheetFunction As WorksheetFunction
-            Get
-                Throw New NotImplementedException()
-            End Get
-        End Property
-        Public Property CutCopyMode As Object
-            Get
-                Throw New NotImplementedException()
-            End Get
-            Set(value As Object)
-                Throw New NotImplementedException()
-            End Set
-        End Property
-    End Class
-
-    Partial Public Class WorksheetFunction
-        ' [C]
-        Public Function CountA(ParamArray Args() As Object) As Double
-            Throw New NotImplementedException()
-        End Function
     End Class
 
     Partial Public Class Comment
@@ -48,7 +25,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property BottomMargin As Double
         Public Property HeaderMargin As Double
         Public Property FooterMargin As Double
-        Public Property PrintArea As String
     End Class
 
     Partial Public Class Name
@@ -62,11 +38,6 @@ Namespace Microsoft.Office.Interop.Excel
 
     Partial Public Class Worksheet
         ' [C] [F]
-        Public ReadOnly Property PageSetup As PageSetup
-            Get
-                Throw New NotImplementedException()
-            End Get
-        End Property
         ' [F]
         Public Sub ExportAsFixedFormat(Type As XlFixedFormatType, Optional Filename As Object = Nothing, Optional Quality As Object = Nothing, Optional IncludeDocProperties As Object = Nothing, Optional IgnorePrintAreas As Object = Nothing, Optional From As Object = Nothing, Optional [To] As Object = Nothing, Optional OpenAfterPublish As Object = Nothing, Optional FixedFormatExtClassPtr As Object = Nothing)
             Throw New NotImplementedException()
@@ -86,32 +57,10 @@ Namespace Microsoft.Office.Interop.Excel
         Public Function Delete(Optional Shift As Object = Nothing) As Object
             Throw New NotImplementedException()
         End Function
-        Public Sub Merge(Optional Across As Object = Nothing)
-            Throw New NotImplementedException()
-        End Sub
-        Public Sub UnMerge()
-            Throw New NotImplementedException()
-        End Sub
         Public ReadOnly Property MergeCells As Object
             Get
                 Throw New NotImplementedException()
             End Get
-        End Property
-        Public Property HorizontalAlignment As Object
-            Get
-                Throw New NotImplementedException()
-            End Get
-            Set(value As Object)
-                Throw New NotImplementedException()
-            End Set
-        End Property
-        Public Property VerticalAlignment As Object
-            Get
-                Throw New NotImplementedException()
-            End Get
-            Set(value As Object)
-                Throw New NotImplementedException()
-            End Set
         End Property
         Public Sub ClearComments()
             Throw New NotImplementedException()
@@ -122,17 +71,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public Function SpecialCells(Type As XlCellType, Optional Value As Object = Nothing) As Range
             Throw New NotImplementedException()
         End Function
-        Public Function Copy(Optional Destination As Object = Nothing) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function PasteSpecial(Optional Paste As XlPasteType = XlPasteType.xlPasteAll, Optional Operation As Object = Nothing, Optional SkipBlanks As Object = Nothing, Optional Transpose As Object = Nothing) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public ReadOnly Property [End](Direction As XlDirection) As Range
-            Get
-                Throw New NotImplementedException()
-            End Get
-        End Property
         Public ReadOnly Property CountLarge As Object
             Get
                 Throw New NotImplementedException()
