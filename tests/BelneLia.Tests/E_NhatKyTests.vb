@@ -43,6 +43,14 @@ Public Class E_NhatKyTests
                    Assert.Contains("Đã xuất 3 ngày ra sheet NKTC_KQ.", Ui.Shown.Last())
                    ' IPC 1 only: the second row drops out.
                    Assert.Equal("03/03|Đào đất||HSE-01", Export(wb, "1")(1))
+                   ' A filter that does not parse is asked again (cancelled here).
+                   Ui.Answer(Sub(f)
+                                 Ui.AllControls(f).OfType(Of TextBox)().First().Text = "1-x"
+                                 Ui.Press(f, DialogResult.OK)
+                             End Sub)
+                   Host.Click("But_NKTC")
+                   Assert.StartsWith("Lọc IPC", Ui.Shown.Last())
+                   Assert.StartsWith("Lỗi nhập: IPC không hợp lệ", Ui.Shown(Ui.Shown.Count - 2))
                End Sub)
     End Sub
 
@@ -83,7 +91,10 @@ Public Class E_NhatKyTests
     <Fact>
     Public Sub DienFormNKTC_fills_the_form_for_the_date_picked()
         Ui.Run(Sub()
-                   Dim form = FormBook(Host.NewBook())
+                   Dim wb = Host.NewBook()
+                   Host.Click("But_FillNKTC")
+                   Assert.StartsWith("Điền form NKTC: Cần sheet kết quả nhật ký", Ui.Shown.Last())
+                   Dim form = FormBook(wb)
                    Ui.Answer(Sub(f)
                                  Ui.AllControls(f).OfType(Of ComboBox)().First().SelectedIndex = 1
                                  Ui.Press(f, DialogResult.OK)
