@@ -125,7 +125,7 @@ Public Module KCS2ConfigHelper
             status = "Không tìm thấy sheet dữ liệu để tạo vùng in Print_DMHS."
             Return False
         End If
-        wb.Names.Add("Print_DMHS", "=" & source.UsedRange.Address(External:=True))
+        wb.Names.Add("Print_DMHS", "='" & source.Name.Replace("'", "''") & "'!" & source.UsedRange.Address())
         status = "Đã tạo vùng in Print_DMHS."
         Return True
     End Function

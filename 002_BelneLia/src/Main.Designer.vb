@@ -472,6 +472,7 @@ Partial Class Main
         Me.Group8.Items.Add(Me.But_FillNKTC)
         Me.Group8.Items.Add(Me.But_KQTN)
         Me.Group8.Items.Add(Me.But_Set)
+        Me.Group8.Items.Add(Me.But_Tasksheet)
         Me.Group8.Items.Add(Me.But_PrintKCS)
         Me.Group8.Items.Add(Me.Button2)
         Me.Group8.Items.Add(Me.But_pub)
