@@ -14,12 +14,22 @@ Public Class D_ConfigTests
                                  Dim frm = CType(f, Frm_Config)
                                  Assert.Equal("DMHS", frm.cbb_list1.Text)
                                  frm.txt_pdf.Text = folder
-                                 frm.Btn_Save.PerformClick()
+                                 Ui.Answer(Sub(box)
+                                               Ui.AllControls(box).OfType(Of TextBox)().First().Text = "B2:C9"
+                                               Ui.Press(box, DialogResult.OK)
+                                           End Sub)
+                                 ' Clicked from the form's own loop, so the range box it opens is answered in turn.
+                                 f.BeginInvoke(New MethodInvoker(Sub()
+                                                                     Ui.AllControls(f).OfType(Of TabControl)().First().SelectedIndex = 1 ' KCS
+                                                                     frm.TabControlMain.SelectedIndex = 2                                 ' Ẩn hàng
+                                                                     frm.But_selectrng.PerformClick()
+                                                                     frm.Btn_Save.PerformClick()
+                                                                 End Sub))
                              End Sub)
                    Ui.Shown.Clear()
                    D_Host.ClickLocked("But_Set")
                    Dim cfg = WorkbookConfig.Load(wb)
-                   Assert.Equal(1, Ui.Shown.Count)
+                   Assert.Equal(2, Ui.Shown.Count)
                    Assert.Equal(1, cfg.Version)
                    Assert.Equal("DMHS", cfg.SourceSheet)
                    Assert.Equal(1, cfg.HeaderRow)
@@ -28,6 +38,7 @@ Public Class D_ConfigTests
                    Assert.Equal(7, cfg.Diary().Col_IPC)
                    Dim cfgSheet = KCS2ConfigHelper.TryGetConfigSheet(wb)
                    Assert.Equal(folder, KCS2ConfigHelper.CellText(cfgSheet, "B5"))
+                   Assert.Equal("$B$2:$C$9", KCS2ConfigHelper.CellText(cfgSheet, "B6"))
                    Assert.Equal("DMHS", KCS2ConfigHelper.ReadIntoConfigData(cfgSheet).Sheet1)
                    Assert.NotNull(wb.Names.Item("Print_DMHS"))
                    ' Cấu hình NK opens on the diary tab with the saved columns.
