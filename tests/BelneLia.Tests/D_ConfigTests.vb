@@ -14,6 +14,7 @@ Public Class D_ConfigTests
                                  Dim frm = CType(f, Frm_Config)
                                  Assert.Equal("DMHS", frm.cbb_list1.Text)
                                  frm.txt_pdf.Text = folder
+                                 Ui.AnswerWith(DialogResult.OK) ' the folder box, on the folder typed
                                  Ui.Answer(Sub(box)
                                                Ui.AllControls(box).OfType(Of TextBox)().First().Text = "B2:C9"
                                                Ui.Press(box, DialogResult.OK)
@@ -21,6 +22,8 @@ Public Class D_ConfigTests
                                  ' Clicked from the form's own loop, so the range box it opens is answered in turn.
                                  f.BeginInvoke(New MethodInvoker(Sub()
                                                                      Ui.AllControls(f).OfType(Of TabControl)().First().SelectedIndex = 1 ' KCS
+                                                                     frm.TabControlMain.SelectedIndex = 3                                 ' In / Xuất PDF
+                                                                     frm.But_FolderPDF.PerformClick()
                                                                      frm.TabControlMain.SelectedIndex = 2                                 ' Ẩn hàng
                                                                      frm.But_selectrng.PerformClick()
                                                                      frm.Btn_Save.PerformClick()
@@ -29,7 +32,7 @@ Public Class D_ConfigTests
                    Ui.Shown.Clear()
                    D_Host.ClickLocked("But_Set")
                    Dim cfg = WorkbookConfig.Load(wb)
-                   Assert.Equal(2, Ui.Shown.Count)
+                   Assert.Equal(3, Ui.Shown.Count)
                    Assert.Equal(1, cfg.Version)
                    Assert.Equal("DMHS", cfg.SourceSheet)
                    Assert.Equal(1, cfg.HeaderRow)
