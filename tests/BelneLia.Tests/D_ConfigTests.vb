@@ -121,9 +121,12 @@ Public Class D_ConfigTests
                    Assert.StartsWith("Cấu hình chung: Chưa chọn hàng tiêu đề hợp lệ.", Ui.Shown(0))
                    Assert.StartsWith("Cấu hình chung — ", Ui.Shown(1))
 
-                   ' The key/value layout: a version other than 1 is refused.
+                   ' Other data in J:K of Config is never overwritten; a version other than 1 is refused.
                    Dim c As Excel.Worksheet = wb.Worksheets.Add()
                    c.Name = "Config"
+                   c.Range("K5").Value = "user data"
+                   Assert.Throws(Of InvalidOperationException)(Sub() WorkbookConfig.Save(wb, cfg, New KCS2ConfigHelper.KCS2ConfigSnapshot()))
+                   Assert.Equal("user data", c.Range("K5").Value)
                    c.Range("J1").Value = "AlviVex.Config.Version"
                    c.Range("K1").Value = "2"
                    Assert.Throws(Of InvalidOperationException)(Function() WorkbookConfig.Load(wb))
