@@ -58,7 +58,7 @@ Public Class D_CatalogueTests
         Ui.Run(Sub()
                    Dim wb = Book()
                    Ui.AnswerWith(DialogResult.OK) ' the block code: H1 of DM, "Phase 1"
-                   D_Host.ClickLocked("Button2")
+                   Host.Click("Button2")
                    Dim dm As Excel.Worksheet = wb.Worksheets("DM")
                    Assert.Equal({"1|Đào đất hố móng||", "|Phiếu yêu cầu|P1.WIR.001|05/01/2025", "|Biên bản NTCV|P1.WA.001|06/01/2025",
                                  "|Biên bản nghiệm thu cốt thép|P1.WA.001.CL01|x", "|Thí nghiệm độ K||", "|Mặt bằng||"},
@@ -90,12 +90,12 @@ Public Class D_CatalogueTests
                                                              End Sub)
                    Ui.Shown.Clear()
                    answer("Phase 9")
-                   D_Host.ClickLocked("Button2")
+                   Host.Click("Button2")
                    answer("Phase 2")
-                   D_Host.ClickLocked("Button2")
+                   Host.Click("Button2")
                    src.Range("B4").Value = 0 : src.Range("B7").Value = "x"
                    answer("Phase 1")
-                   D_Host.ClickLocked("Button2")
+                   Host.Click("Button2")
                    Assert.Contains("Không tìm thấy mã khối ""Phase 9""", Ui.Shown(1))
                    Assert.Contains("Không tìm thấy danh mục", Ui.Shown(3))
                    Assert.Contains("Không có dòng nào có cột điều kiện", Ui.Shown(5))

@@ -38,7 +38,7 @@ Public Class D_KqtnTests
                    Dim wb = Book()
                    Type("1")      ' Đợt
                    Type("A2:F5")  ' rows
-                   D_Host.ClickLocked("But_KQTN")
+                   Host.Click("But_KQTN")
                    Dim ws As Excel.Worksheet = wb.Worksheets("KQTN")
                    ' "lớp 3" beside a checklist note makes three layers, a day apart; the batch filter keeps Đợt 1.
                    Assert.Equal({"Đo K||", "STT|Công tác|Ngày lấy mẫu", "1|Nền đường - lớp 1|10/01/2025", "2|Nền đường - lớp 2|09/01/2025",
@@ -56,14 +56,14 @@ Public Class D_KqtnTests
                    Ui.AnswerWith(DialogResult.OK)  ' the warning
                    Type("")
                    Type("A1:F5")                   ' the header row reads as no data row
-                   D_Host.ClickLocked("But_KQTN")
+                   Host.Click("But_KQTN")
                    Assert.StartsWith("Lỗi nhập: Đợt không hợp lệ.", Ui.Shown(1))
                    Dim ws As Excel.Worksheet = wb.Worksheets("KQTN")
                    ' Test names group without regard to case (the first spelling shows); "Đợt 2" reads as batch 2.
                    Assert.Equal({"Nén mẫu bê tông||", "STT|Công tác|Ngày lấy mẫu", "1|Cột C1|11/01/2025", "2|Cột C2|12/01/2025"}, Rows(ws).Skip(6))
                    ' Cancelled prompts leave the sheet as it was.
                    ws.Range("A1").Value = "kept"
-                   D_Host.ClickLocked("But_KQTN")
+                   Host.Click("But_KQTN")
                    Assert.Equal("kept", ws.Range("A1").Value)
                End Sub)
     End Sub
