@@ -1,51 +1,48 @@
 ' Stand-in for Excel's PageSetup: print area and print titles kept in the ClosedXML sheet's page setup.
+Imports System.Text.RegularExpressions
+Imports ClosedXML.Excel
+
 Namespace Microsoft.Office.Interop.Excel
     Partial Public Class PageSetup
-        Private ReadOnly _ws As Worksheet
+        Private ReadOnly _p As IXLPageSetup
 
         Friend Sub New(ws As Worksheet)
-            _ws = ws
+            _p = ws.Xl.PageSetup
         End Sub
 
         Public Property PrintArea As String
             Get
-                Dim a = _ws.Xl.PageSetup.PrintAreas.FirstOrDefault()
+                Dim a = _p.PrintAreas.FirstOrDefault()
                 Return If(a Is Nothing, "", a.RangeAddress.ToStringFixed())
             End Get
             Set(v As String)
-                _ws.Xl.PageSetup.PrintAreas.Clear()
-                If Not String.IsNullOrEmpty(v) Then _ws.Xl.PageSetup.PrintAreas.Add(v.Replace("$", ""))
+                _p.PrintAreas.Clear()
+                If Not String.IsNullOrEmpty(v) Then _p.PrintAreas.Add(v.Replace("$", ""))
             End Set
         End Property
 
         ''' <summary>"$1:$5" or "" (none).</summary>
         Public Property PrintTitleRows As String
             Get
-                Dim p = _ws.Xl.PageSetup
-                Return If(p.FirstRowToRepeatAtTop > 0, "$" & p.FirstRowToRepeatAtTop & ":$" & p.LastRowToRepeatAtTop, "")
+                Return If(_p.FirstRowToRepeatAtTop > 0, "$" & _p.FirstRowToRepeatAtTop & ":$" & _p.LastRowToRepeatAtTop, "")
             End Get
             Set(v As String)
-                If String.IsNullOrEmpty(v) Then
-                    _ws.Xl.PageSetup.SetRowsToRepeatAtTop(0, 0)
-                Else
-                    Dim a = _ws.ParseRange(v).Areas_(0)
-                    _ws.Xl.PageSetup.SetRowsToRepeatAtTop(a(0), a(2))
-                End If
+                Dim m = Regex.Matches(If(v, ""), "\d+")
+                If m.Count = 0 Then _p.SetRowsToRepeatAtTop(0, 0) Else _p.SetRowsToRepeatAtTop(CInt(m(0).Value), CInt(m(m.Count - 1).Value))
             End Set
         End Property
 
         ''' <summary>"$A:$B" or "" (none).</summary>
         Public Property PrintTitleColumns As String
             Get
-                Dim p = _ws.Xl.PageSetup
-                Return If(p.FirstColumnToRepeatAtLeft > 0, "$" & ClosedXML.Excel.XLHelper.GetColumnLetterFromNumber(p.FirstColumnToRepeatAtLeft) & ":$" & ClosedXML.Excel.XLHelper.GetColumnLetterFromNumber(p.LastColumnToRepeatAtLeft), "")
+                Return If(_p.FirstColumnToRepeatAtLeft > 0, "$" & XLHelper.GetColumnLetterFromNumber(_p.FirstColumnToRepeatAtLeft) & ":$" & XLHelper.GetColumnLetterFromNumber(_p.LastColumnToRepeatAtLeft), "")
             End Get
             Set(v As String)
-                If String.IsNullOrEmpty(v) Then
-                    _ws.Xl.PageSetup.SetColumnsToRepeatAtLeft(0, 0)
+                Dim m = Regex.Matches(If(v, ""), "[A-Za-z]+")
+                If m.Count = 0 Then
+                    _p.SetColumnsToRepeatAtLeft(0, 0)
                 Else
-                    Dim a = _ws.ParseRange(v).Areas_(0)
-                    _ws.Xl.PageSetup.SetColumnsToRepeatAtLeft(a(1), a(3))
+                    _p.SetColumnsToRepeatAtLeft(XLHelper.GetColumnNumberFromLetter(m(0).Value), XLHelper.GetColumnNumberFromLetter(m(m.Count - 1).Value))
                 End If
             End Set
         End Property
