@@ -14,12 +14,25 @@ Public Class D_ConfigTests
                                  Dim frm = CType(f, Frm_Config)
                                  Assert.Equal("DMHS", frm.cbb_list1.Text)
                                  frm.txt_pdf.Text = folder
-                                 frm.Btn_Save.PerformClick()
+                                 Ui.AnswerWith(DialogResult.OK) ' the folder box, on the folder typed
+                                 Ui.Answer(Sub(box)
+                                               Ui.AllControls(box).OfType(Of TextBox)().First().Text = "B2:C9"
+                                               Ui.Press(box, DialogResult.OK)
+                                           End Sub)
+                                 ' Clicked from the form's own loop, so the range box it opens is answered in turn.
+                                 f.BeginInvoke(New MethodInvoker(Sub()
+                                                                     Ui.AllControls(f).OfType(Of TabControl)().First().SelectedIndex = 1 ' KCS
+                                                                     frm.TabControlMain.SelectedIndex = 3                                 ' In / Xuất PDF
+                                                                     frm.But_FolderPDF.PerformClick()
+                                                                     frm.TabControlMain.SelectedIndex = 2                                 ' Ẩn hàng
+                                                                     frm.But_selectrng.PerformClick()
+                                                                     frm.Btn_Save.PerformClick()
+                                                                 End Sub))
                              End Sub)
                    Ui.Shown.Clear()
-                   D_Host.ClickLocked("But_Set")
+                   Host.Click("But_Set")
                    Dim cfg = WorkbookConfig.Load(wb)
-                   Assert.Equal(1, Ui.Shown.Count)
+                   Assert.Equal(3, Ui.Shown.Count)
                    Assert.Equal(1, cfg.Version)
                    Assert.Equal("DMHS", cfg.SourceSheet)
                    Assert.Equal(1, cfg.HeaderRow)
@@ -28,6 +41,7 @@ Public Class D_ConfigTests
                    Assert.Equal(7, cfg.Diary().Col_IPC)
                    Dim cfgSheet = KCS2ConfigHelper.TryGetConfigSheet(wb)
                    Assert.Equal(folder, KCS2ConfigHelper.CellText(cfgSheet, "B5"))
+                   Assert.Equal("$B$2:$C$9", KCS2ConfigHelper.CellText(cfgSheet, "B6"))
                    Assert.Equal("DMHS", KCS2ConfigHelper.ReadIntoConfigData(cfgSheet).Sheet1)
                    Assert.NotNull(wb.Names.Item("Print_DMHS"))
                    ' Cấu hình NK opens on the diary tab with the saved columns.
@@ -37,7 +51,7 @@ Public Class D_ConfigTests
                                  shownColumn = Ui.AllControls(f).OfType(Of ComboBox)().Any(Function(c) c.Text = "2 — Nội dung công việc")
                                  Ui.Press(f, DialogResult.Cancel)
                              End Sub)
-                   D_Host.ClickLocked("But_Tasksheet")
+                   Host.Click("But_Tasksheet")
                    Assert.Equal("Nhật ký", shownTab)
                    Assert.True(shownColumn)
                End Sub)
@@ -107,9 +121,12 @@ Public Class D_ConfigTests
                    Assert.StartsWith("Cấu hình chung: Chưa chọn hàng tiêu đề hợp lệ.", Ui.Shown(0))
                    Assert.StartsWith("Cấu hình chung — ", Ui.Shown(1))
 
-                   ' The key/value layout: a version other than 1 is refused.
+                   ' Other data in J:K of Config is never overwritten; a version other than 1 is refused.
                    Dim c As Excel.Worksheet = wb.Worksheets.Add()
                    c.Name = "Config"
+                   c.Range("K5").Value = "user data"
+                   Assert.Throws(Of InvalidOperationException)(Sub() WorkbookConfig.Save(wb, cfg, New KCS2ConfigHelper.KCS2ConfigSnapshot()))
+                   Assert.Equal("user data", c.Range("K5").Value)
                    c.Range("J1").Value = "AlviVex.Config.Version"
                    c.Range("K1").Value = "2"
                    Assert.Throws(Of InvalidOperationException)(Function() WorkbookConfig.Load(wb))
