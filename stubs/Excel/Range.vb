@@ -84,6 +84,7 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>Item(row, col) relative to the top-left cell; Item(i) is the i-th cell (or row / column).</summary>
         Default Public ReadOnly Property Item(RowIndex As Object, Optional ColumnIndex As Object = Nothing) As Range
             Get
+                If Kind <> 0 AndAlso TypeOf RowIndex Is String Then Return New Range(Worksheet, Worksheet.ParseRange(CStr(RowIndex)).Areas_, Kind) ' Columns("A:E"), Rows("2:4")
                 Dim i = CInt(RowIndex)
                 If ColumnIndex Is Nothing OrElse ColumnIndex Is Type.Missing Then
                     If Kind = 1 Then Return New Range(Worksheet, A(0) + i - 1, A(1), A(0) + i - 1, A(3), 1)

@@ -1,4 +1,4 @@
-' Stand-in for Excel's Worksheet: page setup, manual page breaks, protection, row height, columns by letters.
+' Stand-in for Excel's Worksheet: page setup, manual page breaks, protection, row height.
 Namespace Microsoft.Office.Interop.Excel
     Partial Public Class Worksheet
         Public ReadOnly Property PageSetup As PageSetup
@@ -30,16 +30,6 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        ''' <summary>Columns("A:E") by letters, or Columns(n).</summary>
-        Public ReadOnly Property Columns(ColumnIndex As Object) As Range
-            Get
-                If TypeOf ColumnIndex Is String Then
-                    Dim a = ParseRange(If(CStr(ColumnIndex).Contains(":"), CStr(ColumnIndex), CStr(ColumnIndex) & ":" & CStr(ColumnIndex))).Areas_
-                    Return New Range(Me, a, 2)
-                End If
-                Return Columns.Item(ColumnIndex)
-            End Get
-        End Property
     End Class
 
     ''' <summary>Stand-in for Excel's HPageBreaks: the sheet's manual row breaks in ClosedXML.</summary>
