@@ -4,12 +4,6 @@ Imports ClosedXML.Excel
 
 Namespace Microsoft.Office.Interop.Excel
     Partial Public Class PageSetup
-        Private ReadOnly _p As IXLPageSetup
-
-        Friend Sub New(ws As Worksheet)
-            _p = ws.Xl.PageSetup
-        End Sub
-
         Public Property PrintArea As String
             Get
                 Dim a = _p.PrintAreas.FirstOrDefault()

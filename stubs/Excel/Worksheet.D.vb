@@ -1,12 +1,6 @@
-' Stand-in for Excel's Worksheet: page setup, manual page breaks, protection, row height.
+' Stand-in for Excel's Worksheet: manual page breaks, protection, row height.
 Namespace Microsoft.Office.Interop.Excel
     Partial Public Class Worksheet
-        Public ReadOnly Property PageSetup As PageSetup
-            Get
-                Return New PageSetup(Me)
-            End Get
-        End Property
-
         Public ReadOnly Property HPageBreaks As HPageBreaks
             Get
                 Return New HPageBreaks(Me)
