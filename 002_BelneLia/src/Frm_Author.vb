@@ -72,11 +72,17 @@ Public Class Frm_Author
         FitFormToContent()
     End Sub
 
-    Private Sub Frm_Author_DpiChanged(sender As Object, e As DpiChangedEventArgs) Handles Me.DpiChanged
-        ' Moving to a monitor with a different DPI changes every ScaleUi result, so the size is
-        ' fitted again.
-        FitFormToContent()
-    End Sub
+    ''' <summary>
+    ''' The screen's DPI. Mono's WinForms has no Control.DeviceDpi nor DpiChanged event (the form
+    ''' would not load), so the DPI is read from the screen and fitted once, on Load.
+    ''' </summary>
+    Private Shadows ReadOnly Property DeviceDpi As Integer
+        Get
+            Using g = Graphics.FromHwnd(IntPtr.Zero)
+                Return CInt(g.DpiX)
+            End Using
+        End Get
+    End Property
 
     Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
         ' Only the cached form clears the shared field. A separately created Frm_Author closing
@@ -230,7 +236,9 @@ Public Class Frm_Author
         pnlHeader.Controls.Add(lblTagline)
         pnlHeader.Controls.Add(pillPanel)
 
-        pnlBody = New Panel() With {.Dock = DockStyle.Fill, .BackColor = Surface, .AutoScroll = True}
+        ' Built at the form's design width, so the right-anchored cards keep their 24-pixel margin
+        ' (on a panel of the default 200 pixels they would grow by the difference once docked).
+        pnlBody = New Panel() With {.Dock = DockStyle.Fill, .BackColor = Surface, .AutoScroll = True, .Width = FormWidth}
 
         ' Rows are stacked in design pixels. Each row advances by the card height plus a gap, and
         ' the rows end at rowY = 440, giving cardBottomY = 464.
