@@ -61,19 +61,6 @@ Partial Public Class KcsExportService
         Throw New NotImplementedException()
     End Sub
 End Class
-Partial Friend NotInheritable Class ExcelExportCalcHelper
-    Friend NotInheritable Class FormatStaleValuesScope
-        Implements IDisposable
-        Public Sub Dispose() Implements IDisposable.Dispose
-        End Sub
-    End Class
-    Friend Shared Function SuspendFormatStaleValues(app As Excel.Application) As FormatStaleValuesScope
-        Throw New NotImplementedException()
-    End Function
-    Friend Shared Sub StripAtGetNamerangeOnSheet(ws As Excel.Worksheet)
-        Throw New NotImplementedException()
-    End Sub
-End Class
 Partial Friend Class Frm_Inhangloat
     Inherits Form
     Friend Shared ReadOnly Property Instance As Frm_Inhangloat

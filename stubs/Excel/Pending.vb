@@ -39,7 +39,7 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Partial Public Class PageSetup
-        ' [C] [F]
+        ' [C]
         Public Property PaperSize As XlPaperSize
         Public Property Zoom As Object
         Public Property LeftMargin As Double
@@ -48,7 +48,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property BottomMargin As Double
         Public Property HeaderMargin As Double
         Public Property FooterMargin As Double
-        Public Property PrintArea As String
     End Class
 
     Partial Public Class Name
@@ -58,19 +57,6 @@ Namespace Microsoft.Office.Interop.Excel
                 Throw New NotImplementedException()
             End Get
         End Property
-    End Class
-
-    Partial Public Class Worksheet
-        ' [C] [F]
-        Public ReadOnly Property PageSetup As PageSetup
-            Get
-                Throw New NotImplementedException()
-            End Get
-        End Property
-        ' [F]
-        Public Sub ExportAsFixedFormat(Type As XlFixedFormatType, Optional Filename As Object = Nothing, Optional Quality As Object = Nothing, Optional IncludeDocProperties As Object = Nothing, Optional IgnorePrintAreas As Object = Nothing, Optional From As Object = Nothing, Optional [To] As Object = Nothing, Optional OpenAfterPublish As Object = Nothing, Optional FixedFormatExtClassPtr As Object = Nothing)
-            Throw New NotImplementedException()
-        End Sub
     End Class
 
     Partial Public Class Range

@@ -84,6 +84,7 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>Item(row, col) relative to the top-left cell; Item(i) is the i-th cell (or row / column).</summary>
         Default Public ReadOnly Property Item(RowIndex As Object, Optional ColumnIndex As Object = Nothing) As Range
             Get
+                If TypeOf RowIndex Is String AndAlso CStr(RowIndex).Contains(":") Then Return New Range(Worksheet, Worksheet.ParseRange(CStr(RowIndex)).Areas_, Kind)
                 Dim i = CInt(RowIndex)
                 If ColumnIndex Is Nothing OrElse ColumnIndex Is Type.Missing Then
                     If Kind = 1 Then Return New Range(Worksheet, A(0) + i - 1, A(1), A(0) + i - 1, A(3), 1)

@@ -24,6 +24,7 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>By 1-based index or by sheet name; typed Object as in Excel's interop.</summary>
         Default Public ReadOnly Property Item(Index As Object) As Object
             Get
+                If TypeOf Index Is Array Then Return New Sheets(Parent) With {.Group = CType(Index, Array).Cast(Of Object)().Select(Function(n) CType(Item(n), Worksheet)).ToList()}
                 If TypeOf Index Is String Then
                     Dim x As ClosedXML.Excel.IXLWorksheet = Nothing
                     If Not Parent.Xl.TryGetWorksheet(CStr(Index), x) Then Throw Application.BadRef()

@@ -107,6 +107,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Sub Activate()
             Parent._active = Me
+            Parent._group = Nothing
             If Application.ActiveWorkbook IsNot Parent Then Parent.Activate()
             Application.OnSheetActivate(Me)
         End Sub

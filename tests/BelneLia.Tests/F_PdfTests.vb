@@ -1,0 +1,38 @@
+Imports System.Windows.Forms
+Imports Microsoft.Office.Tools.Ribbon
+Imports PdfSharp.Pdf.IO
+
+Public Class F_PdfTests
+    ''' <summary>Raises the button's Click as the ribbon does, though the licence lock disabled it.</summary>
+    Friend Shared Sub Press(name As String)
+        Dim b = Host.Control(Of RibbonButton)(name)
+        Dim handler = CType(GetType(RibbonButton).GetField("ClickEvent", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(b), [Delegate])
+        handler.DynamicInvoke(b, New RibbonControlEventArgs(b))
+    End Sub
+
+    ''' <summary>Answers the next save dialog with path.</summary>
+    Friend Shared Sub SaveAs(path As String)
+        Ui.Answer(Sub(f)
+                      Ui.AllControls(f).OfType(Of ComboBox)().First(Function(c) c.Text.EndsWith(".pdf")).Text = path
+                      Ui.AllControls(f).OfType(Of Button)().First(Function(b) b.Text = "Save").PerformClick()
+                  End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Xuat_PDF_writes_the_print_area_one_page_per_break()
+        Ui.Run(Sub()
+                   Dim wb = Host.NewBook(New Object() {"Mã", "Tên"}, New Object() {"A01", "Cọc khoan nhồi"}, New Object() {"A02", "Dầm"})
+                   Dim ws As Excel.Worksheet = wb.Worksheets(1)
+                   Dim pdf = IO.Path.Combine(IO.Path.GetTempPath(), "F_pub.pdf")
+                   IO.File.Delete(pdf)
+                   Press("But_pub")
+                   Assert.Contains("Vui lòng thiết lập vùng in", Ui.Shown.Last())
+                   ws.PageSetup.PrintArea = "A1:B3"
+                   ws.HPageBreaks.Add(ws.Rows(3))
+                   SaveAs(pdf)
+                   Press("But_pub")
+                   Assert.Equal("Xuất PDF thành công: " & pdf, Host.App().StatusBar)
+                   Assert.Equal(2, PdfReader.Open(pdf, PdfDocumentOpenMode.Import).PageCount)
+               End Sub)
+    End Sub
+End Class
