@@ -6,6 +6,9 @@ Imports PdfSharp.Pdf
 
 Namespace Microsoft.Office.Interop.Excel
     Partial Public Class Worksheet
+        ''' <summary>Whether the sheet view draws page breaks (view state, not saved).</summary>
+        Public Property DisplayPageBreaks As Boolean
+
         ''' <summary>
         ''' xlTypePDF only. Prints this sheet, or every sheet of the selected group it belongs to: the print
         ''' area (unless IgnorePrintAreas) or else the used range, visible rows and columns, one PDF page per
