@@ -1,4 +1,4 @@
-' Stand-in for Excel's Range: column widths, AutoFit and FormulaLocal.
+' Stand-in for Excel's Range: column widths and FormulaLocal (AutoFit: Range.D.vb).
 Namespace Microsoft.Office.Interop.Excel
     Partial Public Class Range
         ''' <summary>The width of the first column; setting it sets every column of the range.</summary>
@@ -12,14 +12,6 @@ Namespace Microsoft.Office.Interop.Excel
                 Next
             End Set
         End Property
-
-        ''' <summary>Fits each column of the range to the contents of the range's rows.</summary>
-        Public Function AutoFit() As Object
-            For Each x In Areas_
-                For c = x(1) To x(3) : Worksheet.Xl.Column(c).AdjustToContents(x(0), x(2)) : Next
-            Next
-            Return True
-        End Function
 
         ''' <summary>A formula in the local style (";" as list separator), stored as Formula.</summary>
         Public Property FormulaLocal As Object

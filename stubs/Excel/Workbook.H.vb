@@ -3,7 +3,6 @@ Namespace Microsoft.Office.Interop.Excel
     Partial Public Class Workbook
         Private _customXml As Global.Microsoft.Office.Core.CustomXMLParts
         Public Property Saved As Boolean = True
-        Public ReadOnly Property [ReadOnly] As Boolean = False
 
         Public ReadOnly Property CustomXMLParts As Global.Microsoft.Office.Core.CustomXMLParts
             Get
