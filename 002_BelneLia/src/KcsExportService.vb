@@ -1039,7 +1039,7 @@ Module KcsExportService
 
     Private Function GetExcelListSeparator(ws As Excel.Worksheet) As String
         Try
-            Dim separator As String = Convert.ToString(ws.Application(Excel.XlApplicationInternational.xlListSeparator))
+            Dim separator As String = Convert.ToString(ws.Application.International(Excel.XlApplicationInternational.xlListSeparator))
             ' Anything other than "," or ";", or a failed read, falls back to ",".
             If separator = "," OrElse separator = ";" Then Return separator
         Catch ex As Exception

@@ -15,7 +15,7 @@ Public Module PdfFormHelper
       End If
 
       Try
-         Using doc As PdfSharp.Pdf.PdfDocument = PdfSharp.Pdf.IO.PdfReader.Open(sourcePath, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Modify, Nothing)
+         Using doc As PdfSharp.Pdf.PdfDocument = PdfSharp.Pdf.IO.PdfReader.Open(sourcePath, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Modify)
             If doc.AcroForm Is Nothing Then
                Return False
             End If
