@@ -1,15 +1,7 @@
 Imports System.Windows.Forms
-Imports Microsoft.Office.Tools.Ribbon
 Imports PdfSharp.Pdf.IO
 
 Public Class F_PdfTests
-    ''' <summary>Raises the button's Click as the ribbon does, though the licence lock disabled it.</summary>
-    Friend Shared Sub Press(name As String)
-        Dim b = Host.Control(Of RibbonButton)(name)
-        Dim handler = CType(GetType(RibbonButton).GetField("ClickEvent", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(b), [Delegate])
-        handler.DynamicInvoke(b, New RibbonControlEventArgs(b))
-    End Sub
-
     ''' <summary>Answers the next save dialog with path.</summary>
     Friend Shared Sub SaveAs(path As String)
         Ui.Answer(Sub(f)
@@ -25,12 +17,12 @@ Public Class F_PdfTests
                    Dim ws As Excel.Worksheet = wb.Worksheets(1)
                    Dim pdf = IO.Path.Combine(IO.Path.GetTempPath(), "F_pub.pdf")
                    IO.File.Delete(pdf)
-                   Press("But_pub")
+                   Host.Click("But_pub")
                    Assert.Contains("Vui lòng thiết lập vùng in", Ui.Shown.Last())
                    ws.PageSetup.PrintArea = "A1:B3"
                    ws.HPageBreaks.Add(ws.Rows(3))
                    SaveAs(pdf)
-                   Press("But_pub")
+                   Host.Click("But_pub")
                    Assert.Equal("Xuất PDF thành công: " & pdf, Host.App().StatusBar)
                    Assert.Equal(2, PdfReader.Open(pdf, PdfDocumentOpenMode.Import).PageCount)
                End Sub)
