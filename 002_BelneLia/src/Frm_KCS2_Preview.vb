@@ -51,6 +51,8 @@ Friend Class Frm_KCS2_Preview
         AddHandler tvItems.AfterSelect, Sub(s, e) ShowSelected()
         AddHandler btnPreview.Click, Sub() PreviewPdf()
         AddHandler btnExport.Click, Sub() ExportChecked()
+        ' ShowHtmlPreview navigates once the WebView2 is initialized; the window starts that.
+        AddHandler Load, Sub() webPreview.EnsureCoreWebView2Async()
         BuildTree()
     End Sub
 

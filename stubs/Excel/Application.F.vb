@@ -9,6 +9,11 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>The printer pages are laid out for; "" while none is installed.</summary>
         Public Property ActivePrinter As String = ""
 
+        ''' <summary>PDFsharp finds the machine's fonts (as it does on Windows) in every program that uses Excel.</summary>
+        Shared Sub New()
+            PdfFonts.Ensure()
+        End Sub
+
         ''' <summary>The handle of the host's main window.</summary>
         Public ReadOnly Property Hwnd As Integer
             Get

@@ -92,4 +92,112 @@ Public Class F_KcsTests
                    Assert.Equal(Pages(Path.Combine(folder, "out", files(0))) + 1, Pages(Path.Combine(folder, "out", files(1))))
                End Sub)
     End Sub
+
+    <Fact>
+    Public Sub In_hang_loat_lists_hides_rows_of_a_record_and_prints_with_error_tag_and_versions()
+        Ui.Run(Sub()
+                   Dim folder = Fresh("F_batch")
+                   Dim wb = KcsBook(folder)
+                   Dim cl1 As Excel.Worksheet = wb.Worksheets("CL1")
+                   cl1.Range("Q19").Value = "#Name range không tồn tại"
+                   Host.Click("But_PrintKCS")
+                   Dim f = Frm_Inhangloat.Instance
+                   Ui.Pump(300)
+                   Assert.Equal(2, f.lstItems.CheckedItems.Count)
+                   f.lstItems.SelectedIndex = 0
+                   f.HideSelected()
+                   Assert.StartsWith("Lỗi HideRow", Ui.Shown.Last())
+                   Assert.Equal({False, True, True, False, True, False}, Enumerable.Range(1, 6).Select(Function(r) cl1.Xl.Row(r).IsHidden))
+                   f.PrintChecked()
+                   f.PrintChecked()
+                   Assert.Equal({"01. [Lỗi] A01.pdf", "01. [Lỗi] A01_v1.pdf", "02. [Lỗi] A03.pdf", "02. [Lỗi] A03_v1.pdf"}, OutFiles(folder))
+                   f.Close()
+                   Assert.NotSame(f, Frm_Inhangloat.Instance)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Records_are_chosen_by_the_condition_column_with_their_checklists()
+        Ui.Run(Sub()
+                   Dim folder = Fresh("F_scan")
+                   Dim config = KcsExportService.LoadConfig(KcsBook(folder))
+                   Dim items = KcsExportService.ScanForPreviewItems(config)
+                   Assert.Equal({"A01", "A03"}, items.Select(Function(i) i.Code))
+                   Dim a = items(0)
+                   Assert.Equal({"15/03/2023", "16/03/2023", "Cốt thép", "Đổ bê tông"}, {a.DateValue, a.SheetDates("CL1"), a.TenC("CL1"), a.CongTacNtValue})
+                   Assert.Equal({"CL1"}, a.SheetNames)
+                   Assert.Equal(Path.Combine(folder, "HS01.pdf"), a.Checklist9PdfPath)
+                   Assert.Equal("12/05/2024", items(1).DateValue)
+                   Assert.Empty(items(1).SheetNames)
+                   ' Not beside the workbook: in a folder of its name; nowhere: none.
+                   Directory.CreateDirectory(Path.Combine(folder, "HS01"))
+                   File.Move(Path.Combine(folder, "HS01.pdf"), Path.Combine(folder, "HS01", "HS01.pdf"))
+                   Assert.Equal(Path.Combine(folder, "HS01", "HS01.pdf"), KcsExportService.ScanForPreviewItems(config)(0).Checklist9PdfPath)
+                   File.Delete(Path.Combine(folder, "HS01", "HS01.pdf"))
+                   Assert.Equal("", KcsExportService.ScanForPreviewItems(config)(0).Checklist9PdfPath)
+                   config.ConditionTitle = "Không có"
+                   Assert.Empty(KcsExportService.ScanForPreviewItems(config))
+                   Assert.StartsWith(": Không tìm thấy cột điều kiện", Ui.Shown.Last())
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Rows_without_the_marker_are_hidden_whatever_the_list_separator()
+        Ui.Run(Sub()
+                   Dim wb = KcsBook(Fresh("F_hide"))
+                   Dim config = KcsExportService.LoadConfig(wb)
+                   Dim cl1 As Excel.Worksheet = wb.Worksheets("CL1")
+                   cl1.Range("A4").Value = "có X"
+                   Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+                   Try
+                       For Each name In {"en-US", "de-DE"}
+                           Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(name)
+                           cl1.Rows.Hidden = False
+                           Assert.Empty(KcsExportService.HideRow(Host.App(), wb, New List(Of String) From {"CL1"}, config))
+                           Assert.Equal({False, True, True, False, True, False}, Enumerable.Range(1, 6).Select(Function(r) cl1.Xl.Row(r).IsHidden))
+                       Next
+                   Finally
+                       Threading.Thread.CurrentThread.CurrentCulture = culture
+                   End Try
+                   config.HideMarker = ""
+                   KcsExportService.HideRow(Host.App(), wb, New List(Of String) From {"CL1"}, config)
+                   Assert.False(cl1.Xl.Row(2).IsHidden)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub The_Cong_tac_NT_field_is_filled_in_a_copy()
+        Ui.Run(Sub() Host.App())
+        Dim folder = Fresh("F_form")
+        Dim src = Path.Combine(folder, "cl9.pdf"), out = Path.Combine(folder, "filled.pdf")
+        FormPdf(src)
+        Assert.True(PdfFormHelper.FillAcroFormField(src, "cong_tac_nt", "Đổ bê tông", out))
+        Using doc = PdfReader.Open(out, PdfDocumentOpenMode.Import)
+            Assert.Equal("Đổ bê tông", CType(doc.AcroForm.Fields("Cong_tac_NT"), PdfSharp.Pdf.AcroForms.PdfTextField).Text)
+        End Using
+        Assert.False(PdfFormHelper.FillAcroFormField(src, "Khac", "x", out))
+        Assert.False(PdfFormHelper.FillAcroFormField(Path.Combine(folder, "none.pdf"), "Cong_tac_NT", "x", out))
+    End Sub
+
+    <Fact>
+    Public Sub Preview_keeps_checks_locks_checklists_by_scope_and_shows_html()
+        Ui.Run(Sub()
+                   Dim config = KcsExportService.LoadConfig(KcsBook(Fresh("F_preview")))
+                   Using p As New Frm_KCS2_Preview(KcsExportService.ScanForPreviewItems(config), config)
+                       p.Show()
+                       Dim child = p.tvItems.Nodes(0).Nodes(0)
+                       Assert.Equal("CL1 - Cốt thép - 16/03/2023", child.Text)
+                       child.Checked = False
+                       p.chkName.Checked = False
+                       child = p.tvItems.Nodes(0).Nodes(0)
+                       Assert.Equal({"CL1 - 16/03/2023", "False"}, {child.Text, child.Checked.ToString()})
+                       p.cboScope.SelectedIndex = KcsExportService.PrintScope.OnlySheet2
+                       p.tvItems.Nodes(0).Nodes(0).Checked = True
+                       Assert.False(p.tvItems.Nodes(0).Nodes(0).Checked)
+                       p.tvItems.SelectedNode = p.tvItems.Nodes(0)
+                       Dim html = File.ReadAllText(p.webPreview.Source.LocalPath)
+                       Assert.Contains("<td>A01</td>", html)
+                   End Using
+               End Sub)
+    End Sub
 End Class
