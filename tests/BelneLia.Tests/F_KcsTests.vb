@@ -110,7 +110,7 @@ Public Class F_KcsTests
                    Assert.Equal({False, True, True, False, True, False}, Enumerable.Range(1, 6).Select(Function(r) cl1.Xl.Row(r).IsHidden))
                    f.PrintChecked()
                    f.PrintChecked()
-                   Assert.Equal({"01. [Lỗi] A01.pdf", "01. [Lỗi] A01_v1.pdf", "02. [Lỗi] A03.pdf", "02. [Lỗi] A03_v1.pdf"}, OutFiles(folder))
+                   Assert.Equal({"01. [Lỗi] A01.pdf", "01. [Lỗi] A01_v1.pdf", "02. A03.pdf", "02. A03_v1.pdf"}, OutFiles(folder))
                    f.Close()
                    Assert.NotSame(f, Frm_Inhangloat.Instance)
                End Sub)
