@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Windows.Forms
 Imports PdfSharp.Pdf
 Imports PdfSharp.Pdf.IO
 Imports BelneLia
@@ -198,6 +199,26 @@ Public Class F_KcsTests
                        Dim html = File.ReadAllText(p.webPreview.Source.LocalPath)
                        Assert.Contains("<td>A01</td>", html)
                    End Using
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Dung_stops_the_batch_keeps_its_PDFs_and_merges_nothing()
+        Ui.Run(Sub()
+                   Dim folder = Fresh("F_stop")
+                   Dim config = KcsExportService.LoadConfig(KcsBook(folder))
+                   Dim stopper As New Timer With {.Interval = 20}
+                   AddHandler stopper.Tick, Sub()
+                                                For Each f In Application.OpenForms.OfType(Of Frm_KCS2_Progress)()
+                                                    Ui.AllControls(f).OfType(Of Button)().First(Function(b) b.Text = "Dừng").PerformClick()
+                                                Next
+                                            End Sub
+                   stopper.Start()
+                   KcsExportService.RunBatchProcess(KcsExportService.ScanForPreviewItems(config), config, True, KcsExportService.PrintScope.OnlySheet2)
+                   stopper.Dispose()
+                   Assert.StartsWith("Print KCS: Đã dừng xuất KCS", Ui.Shown.Last())
+                   Assert.True(OutFiles(folder).Length < 2)
+                   Assert.DoesNotContain(OutFiles(folder), Function(f) f.StartsWith("AlviVex_SET_"))
                End Sub)
     End Sub
 End Class
