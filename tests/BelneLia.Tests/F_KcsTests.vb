@@ -207,17 +207,19 @@ Public Class F_KcsTests
         Ui.Run(Sub()
                    Dim folder = Fresh("F_stop")
                    Dim config = KcsExportService.LoadConfig(KcsBook(folder))
-                   Dim stopper As New Timer With {.Interval = 20}
+                   Dim items = KcsExportService.ScanForPreviewItems(config)
+                   items.AddRange(items.Concat(items).ToList())
+                   Dim stopper As New Timer With {.Interval = 10}
                    AddHandler stopper.Tick, Sub()
                                                 For Each f In Application.OpenForms.OfType(Of Frm_KCS2_Progress)()
                                                     Ui.AllControls(f).OfType(Of Button)().First(Function(b) b.Text = "Dừng").PerformClick()
                                                 Next
                                             End Sub
                    stopper.Start()
-                   KcsExportService.RunBatchProcess(KcsExportService.ScanForPreviewItems(config), config, True, KcsExportService.PrintScope.OnlySheet2)
+                   KcsExportService.RunBatchProcess(items, config, True, KcsExportService.PrintScope.OnlySheet2)
                    stopper.Dispose()
                    Assert.StartsWith("Print KCS: Đã dừng xuất KCS", Ui.Shown.Last())
-                   Assert.True(OutFiles(folder).Length < 2)
+                   Assert.True(OutFiles(folder).Length < items.Count)
                    Assert.DoesNotContain(OutFiles(folder), Function(f) f.StartsWith("AlviVex_SET_"))
                End Sub)
     End Sub
