@@ -74,12 +74,12 @@ Friend NotInheritable Class ExcelExportCalcHelper
         Return New FormatStaleValuesScope(app, old, changed)
     End Function
 
-    ''' <summary>Rewrites only the formulas of ws that hold "@GetNamerange(".</summary>
+    ''' <summary>Rewrites only the formulas of ws that hold "@GetNamerange(" (as Formula2 shows them).</summary>
     Friend Shared Sub StripAtGetNamerangeOnSheet(ws As Excel.Worksheet)
         For Each cell As Excel.Range In ws.UsedRange.Cells
             If Not Equals(cell.HasFormula, True) Then Continue For
-            Dim formula As String = CStr(cell.Formula)
-            If AtGetNamerange.IsMatch(formula) Then cell.Formula = AtGetNamerange.Replace(formula, "$1")
+            Dim formula As String = CStr(cell.Formula2)
+            If AtGetNamerange.IsMatch(formula) Then cell.Formula2 = AtGetNamerange.Replace(formula, "$1")
         Next
     End Sub
 

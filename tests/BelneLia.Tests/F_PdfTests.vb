@@ -21,9 +21,11 @@ Public Class F_PdfTests
                    Assert.Contains("Vui lòng thiết lập vùng in", Ui.Shown.Last())
                    ws.PageSetup.PrintArea = "A1:B3"
                    ws.HPageBreaks.Add(ws.Rows(3))
+                   ws.Range("D1").Formula2 = "=@GetNamerange(""X"")"
                    SaveAs(pdf)
                    Host.Click("But_pub")
                    Assert.Equal("Xuất PDF thành công: " & pdf, Host.App().StatusBar)
+                   Assert.Equal("=GetNamerange(""X"")", ws.Range("D1").Formula)
                    Assert.Equal(2, PdfReader.Open(pdf, PdfDocumentOpenMode.Import).PageCount)
                End Sub)
     End Sub
