@@ -29,12 +29,6 @@ Partial Public Class NhatKyThiCongHelper
     End Sub
 End Class
 
-' [G]
-Partial Public NotInheritable Class UpdateService
-    Public Shared Sub CheckForUpdates(silent As Boolean)
-        Throw New NotImplementedException()
-    End Sub
-End Class
 
 ' [I]
 Partial Friend Class Frm_SendMail
