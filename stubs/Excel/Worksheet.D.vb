@@ -37,7 +37,7 @@ Namespace Microsoft.Office.Interop.Excel
                     Dim a = ParseRange(If(CStr(ColumnIndex).Contains(":"), CStr(ColumnIndex), CStr(ColumnIndex) & ":" & CStr(ColumnIndex))).Areas_
                     Return New Range(Me, a, 2)
                 End If
-                Return Columns.Item(ColumnIndex)
+                Return Me.Columns.Item(ColumnIndex)
             End Get
         End Property
     End Class
