@@ -13,9 +13,10 @@ Namespace Microsoft.Office.Interop.Excel
             End Set
         End Property
 
-        ''' <summary>Fits each column of the range to the contents of the range's rows.</summary>
+        ''' <summary>Fits each column of the range to the contents of the range's rows (rows of Rows / EntireRow to their contents).</summary>
         Public Function AutoFit() As Object
             For Each x In Areas_
+                If Kind = 1 Then Worksheet.Xl.Rows(x(0), x(2)).AdjustToContents() : Continue For
                 For c = x(1) To x(3) : Worksheet.Xl.Column(c).AdjustToContents(x(0), x(2)) : Next
             Next
             Return True
