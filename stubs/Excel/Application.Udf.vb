@@ -98,7 +98,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         ''' <summary>Index of the ")" closing the "(" at open, skipping string literals.</summary>
-        Private Shared Function Matching(text As String, open As Integer) As Integer
+        Friend Shared Function Matching(text As String, open As Integer) As Integer
             Dim depth = 0, quoted = False
             For i = open To text.Length - 1
                 If text(i) = """"c Then quoted = Not quoted

@@ -13,7 +13,7 @@ Namespace Microsoft.Office.Interop.Excel
                 Dim f = CStr(Cells(1, 1).Formula)
                 Dim i = f.IndexOf("_xlfn.SINGLE(", StringComparison.OrdinalIgnoreCase)
                 While i >= 0
-                    Dim close = MatchingParen(f, i + 12)
+                    Dim close = Application.Matching(f, i + 12)
                     f = f.Substring(0, i) & "@" & f.Substring(i + 13, close - i - 13) & f.Substring(close + 1)
                     i = f.IndexOf("_xlfn.SINGLE(", StringComparison.OrdinalIgnoreCase)
                 End While
@@ -23,26 +23,13 @@ Namespace Microsoft.Office.Interop.Excel
                 Dim f = CStr(value)
                 Dim m = Regex.Match(f, "@[A-Za-z_][\w.]*\(")
                 While f.StartsWith("=") AndAlso m.Success
-                    Dim close = MatchingParen(f, m.Index + m.Length - 1)
+                    Dim close = Application.Matching(f, m.Index + m.Length - 1)
                     f = f.Substring(0, m.Index) & "_xlfn.SINGLE(" & f.Substring(m.Index + 1, close - m.Index) & ")" & f.Substring(close + 1)
                     m = Regex.Match(f, "@[A-Za-z_][\w.]*\(")
                 End While
                 Formula = f
             End Set
         End Property
-
-        ''' <summary>The index of the ")" closing the "(" at open, skipping quoted text.</summary>
-        Private Shared Function MatchingParen(f As String, open As Integer) As Integer
-            Dim depth = 0, quoted = False
-            For i = open To f.Length - 1
-                If f(i) = """"c Then quoted = Not quoted
-                If quoted Then Continue For
-                If f(i) = "("c Then depth += 1
-                If f(i) = ")"c Then depth -= 1
-                If depth = 0 Then Return i
-            Next
-            Throw Application.BadRef()
-        End Function
 
         ''' <summary>The first cell, row by row, whose shown text is What (xlWhole) or contains it; Nothing when none.</summary>
         Public Function Find(What As Object, Optional After As Object = Nothing, Optional LookIn As Object = Nothing, Optional LookAt As Object = Nothing, Optional SearchOrder As Object = Nothing, Optional SearchDirection As Object = Nothing, Optional MatchCase As Object = Nothing) As Range
