@@ -228,20 +228,20 @@ namespace BriviVia
         }
         [ExcelFunction(Description = "Tính tổng của các ô theo màu")]
         public static double SUMCOLOR(
-            [ExcelArgument(Description = "Vùng tính tổng")] object rng,
-            [ExcelArgument(Description = "Màu được chọn để tính")] object colorCell)
+            [ExcelArgument(Description = "Vùng tính tổng", AllowReference = true)] object rng,
+            [ExcelArgument(Description = "Màu được chọn để tính", AllowReference = true)] object colorCell)
         {
             try
             {
                 object app = ExcelDnaUtil.Application;
 
                 double sum = 0;
-                // rng is an address as text, like COUNTCOLOR's; the sizes come from the range it names.
-                object target = GetComProperty(app, "Range", rng);
+                // rng is a reference or an address as text, like COUNTCOLOR's; the sizes come from the range it names.
+                object target = GetComProperty(app, "Range", AsAddress(rng));
                 object[,] values = GetComProperty(target, "Value2") as object[,] ?? new object[1, 1];
 
                 // Lấy màu của ô được chọn
-                object colorRange = GetComProperty(app, "Range", colorCell);
+                object colorRange = GetComProperty(app, "Range", AsAddress(colorCell));
                 // Interior.Color is an RGB value, so cells match only on the exact colour.
                 int colorIndex = Conversions.ToInteger(GetComProperty(GetComProperty(colorRange, "Interior"), "Color"));
 
@@ -282,8 +282,8 @@ namespace BriviVia
 
         [ExcelFunction(Description = "Đếm số ô theo màu nền")]
         public static int COUNTCOLOR(
-            [ExcelArgument(Description = "Vùng cần đếm")] object rng,
-            [ExcelArgument(Description = "Màu được chọn để tính")] object colorCell)
+            [ExcelArgument(Description = "Vùng cần đếm", AllowReference = true)] object rng,
+            [ExcelArgument(Description = "Màu được chọn để tính", AllowReference = true)] object colorCell)
         {
             try
             {
@@ -291,8 +291,8 @@ namespace BriviVia
 
                 int count = 0;
 
-                object rngTarget = GetComProperty(app, "Range", rng);
-                object colorRange = GetComProperty(app, "Range", colorCell);
+                object rngTarget = GetComProperty(app, "Range", AsAddress(rng));
+                object colorRange = GetComProperty(app, "Range", AsAddress(colorCell));
                 object color = GetComProperty(GetComProperty(colorRange, "Interior"), "Color");
 
                 // Duyệt toàn bộ ô trong vùng
@@ -308,6 +308,15 @@ namespace BriviVia
             {
                 return 0;
             }
+        }
+
+        /// <summary>
+        /// A reference's address with its book and sheet ("[Book1.xlsx]Data!$A$1:$A$6"), which
+        /// Application.Range takes; an address given as text is returned as it is.
+        /// </summary>
+        private static object AsAddress(object arg)
+        {
+            return arg is ExcelReference reference ? XlCall.Excel(XlCall.xlfReftext, reference, true) : arg;
         }
 
         /// <summary>

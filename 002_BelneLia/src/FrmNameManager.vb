@@ -63,6 +63,12 @@ Friend Class FrmNameManager
         LoadNames()
     End Sub
 
+    ''' <summary>Loaded again each time the window is activated, so the list shows the names of the workbook now active.</summary>
+    Protected Overrides Sub OnActivated(e As EventArgs)
+        MyBase.OnActivated(e)
+        LoadNames()
+    End Sub
+
     Friend Sub LoadNames()
         lstNames.Items.Clear()
         If Wb Is Nothing Then Return

@@ -861,6 +861,8 @@ Module KcsExportService
         ' Một sheet: xuất bằng Worksheet.ExportAsFixedFormat.
         If sheetNames.Count = 1 Then
             Dim ws As Excel.Worksheet = CType(wb.Sheets(sheetNames(0)), Excel.Worksheet)
+            ' Selected alone first: a sheet group left selected by an earlier item would export whole.
+            ws.Select()
             ws.ExportAsFixedFormat(
                 Excel.XlFixedFormatType.xlTypePDF,
                 outputPath,

@@ -125,14 +125,8 @@ Partial Public Class NhatKyThiCongHelper
             picked = dates(list.SelectedIndex)
         End Using
 
-        ' Events stay off while N4 is written, so the auto-fill does not fill the form a second time.
-        Dim eventsPrevious As Boolean = app.EnableEvents
-        Try
-            app.EnableEvents = False
-            form.Range("N4").Value = picked
-        Finally
-            app.EnableEvents = eventsPrevious
-        End Try
+        ' Written with events on, so the auto-fill also takes this date as the last one it filled.
+        form.Range("N4").Value = picked
         FillNktcFormForDate(app, form, picked)
         form.Activate()
     End Sub

@@ -4,8 +4,8 @@ Imports ClosedXML.Excel
 Namespace Microsoft.Office.Interop.Excel
     Partial Public Class Name
         Private ReadOnly _wb As Workbook
-        Private ReadOnly _ws As Worksheet
-        Public ReadOnly Property Xl As IXLDefinedName
+        Private _ws As Worksheet
+        Public Property Xl As IXLDefinedName
 
         Friend Sub New(wb As Workbook, ws As Worksheet, d As IXLDefinedName)
             _wb = wb
@@ -19,13 +19,23 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        ''' <summary>"myName", or "Sheet1!myName" for a sheet's own name, as Excel shows it.</summary>
+        ''' <summary>
+        ''' "myName", or "Sheet1!myName" for a sheet's own name, as Excel shows it. Set to "Data!myName", it
+        ''' becomes sheet Data's own name.
+        ''' </summary>
         Public Property Name As String
             Get
                 Return If(_ws Is Nothing, "", If(_ws.Name.Contains(" "), "'" & _ws.Name & "'", _ws.Name) & "!") & Xl.Name
             End Get
             Set(v As String)
-                Xl.Name = v
+                Dim bang = v.LastIndexOf("!"c)
+                Dim ws = If(bang > 0, _wb.Resolve(v.Substring(0, bang) & "!A1", Nothing).Worksheet, _ws)
+                v = v.Substring(bang + 1)
+                If ws Is _ws Then Xl.Name = v : Return
+                Dim moved = New Names(_wb, ws).Add(v, "=" & Xl.RefersTo, Xl.Visible)
+                Xl.Delete()
+                _ws = ws
+                Xl = moved.Xl
             End Set
         End Property
 

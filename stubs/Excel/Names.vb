@@ -48,16 +48,18 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        ''' <summary>Adds (or replaces) a name; RefersTo like "=Sheet1!$A$1:$B$3" or a Range.</summary>
+        ''' <summary>Adds (or replaces) a name; RefersTo like "=Sheet1!$A$1:$B$3" or a Range. "Data!myName" is sheet Data's own name.</summary>
         Public Function Add(Name As String, Optional RefersTo As Object = Nothing, Optional Visible As Object = True) As Name
             Dim target = If(TypeOf RefersTo Is Range, CType(RefersTo, Range).Address(External:=True), CStr(RefersTo))
             target = target.TrimStart("="c)
             If target.Contains("]") Then target = target.Substring(target.IndexOf("]"c) + 1).TrimStart("'"c).Replace("'!", "!")
-            Dim names = If(_ws Is Nothing, _wb.Xl.DefinedNames, _ws.Xl.DefinedNames)
+            Dim ws = _ws, bang = Name.LastIndexOf("!"c)
+            If bang > 0 Then ws = _wb.Resolve(Name.Substring(0, bang) & "!A1", Nothing).Worksheet : Name = Name.Substring(bang + 1)
+            Dim names = If(ws Is Nothing, _wb.Xl.DefinedNames, ws.Xl.DefinedNames)
             If names.Contains(Name) Then names.Delete(Name)
             Dim d = names.Add(Name, target)
             If Visible IsNot Type.Missing Then d.Visible = CBool(Visible)
-            Return New Name(_wb, _ws, d)
+            Return New Name(_wb, ws, d)
         End Function
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator

@@ -53,7 +53,8 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public ReadOnly Property Count As Integer
             Get
-                Return Areas_.Sum(Function(x) If(Kind = 2, 1, x(2) - x(0) + 1) * If(Kind = 1, 1, x(3) - x(1) + 1))
+                ' Rows.Count and Columns.Count count the first area only, as Excel does.
+                Return If(Kind = 0, Areas_, Areas_.Take(1)).Sum(Function(x) If(Kind = 2, 1, x(2) - x(0) + 1) * If(Kind = 1, 1, x(3) - x(1) + 1))
             End Get
         End Property
 
@@ -307,7 +308,10 @@ Namespace Microsoft.Office.Interop.Excel
             Return arr
         End Function
 
-        ''' <summary>A 2-D array fills cell by cell, anything else goes to every cell; "=..." text becomes a formula.</summary>
+        ''' <summary>
+        ''' A 2-D array fills cell by cell, anything else goes to every cell; "=..." text becomes a formula,
+        ''' and text that reads as a number becomes one unless the cell is formatted as text ("@"), as typed input does.
+        ''' </summary>
         Private Sub SetCells(v As Object, r1c1 As Boolean)
             Dim arr = TryCast(v, Array)
             If arr Is Nothing AndAlso Not r1c1 AndAlso Count > 1 AndAlso TypeOf v Is String AndAlso CStr(v).StartsWith("=") AndAlso CStr(v).Length > 1 Then
@@ -322,7 +326,9 @@ Namespace Microsoft.Office.Interop.Excel
                         Dim i = arr.GetLowerBound(0) + r - A(0), j = arr.GetLowerBound(1) + c - A(1)
                         x = If(i <= arr.GetUpperBound(0) AndAlso j <= arr.GetUpperBound(1), arr.GetValue(i, j), XlErr.ToCode(XLError.NoValueAvailable))
                     End If
-                    Dim cell = Worksheet.Xl.Cell(r, c)
+                    Dim cell = Worksheet.Xl.Cell(r, c), num As Double
+                    If TypeOf x Is String AndAlso cell.Style.NumberFormat.Format <> "@" AndAlso cell.Style.NumberFormat.NumberFormatId <> 49 AndAlso
+                        Double.TryParse(CStr(x), Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, num) Then x = num
                     If TypeOf x Is String AndAlso CStr(x).StartsWith("=") AndAlso CStr(x).Length > 1 Then
                         If r1c1 Then cell.FormulaR1C1 = CStr(x).Substring(1) Else cell.FormulaA1 = CStr(x).Substring(1)
                     Else

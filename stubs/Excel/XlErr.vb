@@ -14,7 +14,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         ''' <summary>The text of an error code ("#VALUE!"), or Nothing when v is no error code.</summary>
         Friend Function ErrorText(v As Object) As String
-            If Not TypeOf v Is Integer Then Return Nothing
+            If Not TypeOf v Is Integer OrElse CInt(v) < Base OrElse CInt(v) > Base + Offsets.Last() Then Return Nothing
             Dim i = Array.IndexOf(Offsets, CInt(v) - Base)
             Return If(i < 0, Nothing, Texts(i))
         End Function

@@ -14,12 +14,14 @@ namespace ExcelDna.Integration
     public static class XlCall
     {
         public const int xlfCaller = 89;
+        public const int xlfReftext = 146;
         public const int xlCoerce = 0x4000 | 2;
         public const int xlSheetNm = 0x4000 | 5;
 
         /// <summary>
         /// xlfCaller: the cell being computed, as an ExcelReference; xlSheetNm: "[Book.xlsx]Sheet" of a
-        /// reference; xlCoerce: the values of a reference (a scalar, or a 0-based object[,]).
+        /// reference; xlCoerce: the values of a reference (a scalar, or a 0-based object[,]); xlfReftext:
+        /// the A1 address of a reference with its book and sheet, "[Book.xlsx]Sheet!$A$1:$B$3" (A1 style only).
         /// </summary>
         public static object Excel(int xlFunction, params object[] parameters)
         {
@@ -33,6 +35,8 @@ namespace ExcelDna.Integration
                 case xlSheetNm:
                     var sheet = ((ExcelReference)parameters[0]).Sheet;
                     return "[" + sheet.Parent.Name + "]" + sheet.Name;
+                case xlfReftext:
+                    return ((ExcelReference)parameters[0]).Range.get_Address(true, true, XlReferenceStyle.xlA1, true);
                 case xlCoerce:
                     return app.ToDna(((ExcelReference)parameters[0]).Range.Value2);
                 default:

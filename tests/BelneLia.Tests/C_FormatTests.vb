@@ -50,12 +50,13 @@ Public Class C_FormatTests
     <Fact>
     Public Sub Swap_values_formats_and_both()
         Ui.Run(Sub()
-                   Dim ws = Sheet1(Host.NewBook(New Object() {1, Nothing, "=2*10"}, New Object() {2, Nothing, 20}))
+                   Dim ws = Sheet1(Host.NewBook(New Object() {1, Nothing, "=2*10"}, New Object() {1500000, Nothing, 20}))
                    Dim app = Host.App()
                    ws.Range("A1").Font.Bold = True
                    app.Union(ws.Range("A1:A2"), ws.Range("C1:C2")).Select()
                    Host.Click("sBut_swap")
-                   Assert.Equal({"=2*10", "20", "1", "2"}, {ws.Range("A1").Formula, ws.Range("A2").Formula, ws.Range("C1").Formula, ws.Range("C2").Formula})
+                   Assert.Equal({"=2*10", "20", "1", "1500000"}, {ws.Range("A1").Formula, ws.Range("A2").Formula, ws.Range("C1").Formula, ws.Range("C2").Formula})
+                   Assert.IsType(Of Double)(ws.Range("C2").Value)
                    Assert.True(CBool(ws.Range("A1").Font.Bold))
                    Host.Click("But_swap")
                    Assert.Equal({False, True}, {CBool(ws.Range("A1").Font.Bold), CBool(ws.Range("C1").Font.Bold)})

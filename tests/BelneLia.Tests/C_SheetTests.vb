@@ -90,6 +90,14 @@ Public Class C_SheetTests
                    press("Thêm")
                    Assert.Equal("=Sheet1!$A$1:$B$1", wb.Names.Item("tong").RefersTo)
                    Dim list = Ui.AllControls(f).OfType(Of ListView)().First()
+                   ' Activated again after another workbook became active, it lists that workbook's names.
+                   ' (Xvfb has no window manager to activate it, so the activation is raised here.)
+                   Dim activated = Sub() GetType(Form).GetMethod("OnActivated", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {EventArgs.Empty})
+                   Host.NewBook()
+                   activated()
+                   Assert.Equal(0, list.Items.Count)
+                   wb.Activate()
+                   activated()
                    list.Items(0).Selected = True
                    boxes(1).Text = "=Sheet1!$B$1"
                    press("Sửa")
@@ -98,6 +106,9 @@ Public Class C_SheetTests
                    Ui.AnswerWith(DialogResult.Yes)
                    press("Xoá")
                    Assert.Equal(0, wb.Names.Count)
+                   boxes(0).Text = "Sheet1!rieng" : boxes(1).Text = "Sheet1!$A$1"
+                   press("Thêm")
+                   Assert.Equal("Sheet1!rieng", CType(wb.Worksheets(1), Worksheet).Names.Item(1).Name)
                    f.Close()
                    Assert.NotSame(f, BelneLia.FrmNameManager.Instance)
                End Sub)
@@ -118,6 +129,11 @@ Public Class C_SheetTests
                    Host.Click("But_DelCol")
                    Assert.Equal({3.0, 6.0}, {ws.Range("B1").Value, ws.Range("B2").Value})
                    Assert.Equal("Đã xoá 1 cột trống trong vùng chọn.", Host.App().StatusBar)
+                   ' Two areas: only the first area's columns are looked at (C, between them, stays).
+                   ws.Range("D1").Value = 9
+                   Host.App().Union(ws.Range("B1:B2"), ws.Range("D1:D2")).Select()
+                   Host.Click("But_DelCol")
+                   Assert.Equal(9.0, ws.Range("D1").Value)
                End Sub)
     End Sub
 

@@ -95,12 +95,18 @@ Public Class E_NhatKyTests
                    Host.Click("But_FillNKTC")
                    Assert.StartsWith("Điền form NKTC: Cần sheet kết quả nhật ký", Ui.Shown.Last())
                    Dim form = FormBook(wb)
+                   form.Range("N4").Value = #3/4/2026# : Ui.Pump(600)
                    Ui.Answer(Sub(f)
-                                 Ui.AllControls(f).OfType(Of ComboBox)().First().SelectedIndex = 1
+                                 Ui.AllControls(f).OfType(Of ComboBox)().First().SelectedIndex = 0
                                  Ui.Press(f, DialogResult.OK)
                              End Sub)
                    Host.Click("But_FillNKTC")
-                   Assert.Equal(#3/4/2026#, form.Range("N4").Value)
+                   Assert.Equal(#3/2/2026#, form.Range("N4").Value)
+                   Assert.Equal("Đào đất", form.Range("B6").Value)
+                   Assert.Null(form.Range("B7").Value)
+                   ' The date typed before the fill, typed again, fills the form for it.
+                   Ui.Pump(600)
+                   form.Range("N4").Value = #3/4/2026# : Ui.Pump(600)
                    Assert.Equal("Lấp đất", form.Range("B6").Value)
                    Assert.Equal("Đào đất", form.Range("B7").Value)
                End Sub)

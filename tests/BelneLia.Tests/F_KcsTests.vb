@@ -77,7 +77,7 @@ Public Class F_KcsTests
     Public Sub Print_KCS_exports_the_checked_records_and_the_merged_set()
         Ui.Run(Sub()
                    Dim folder = Fresh("F_print")
-                   KcsBook(folder)
+                   Dim wb = KcsBook(folder)
                    Ui.Answer(Sub(f)
                                  Dim p = CType(f, Frm_KCS2_Preview)
                                  Assert.Equal("Đã chọn: 2 hồ sơ · 1 checklist", p.lblCount.Text)
@@ -91,6 +91,12 @@ Public Class F_KcsTests
                    Assert.Equal(2, files.Length)
                    Assert.StartsWith("AlviVex_SET_", files(1))
                    Assert.Equal(Pages(Path.Combine(folder, "out", files(0))) + 1, Pages(Path.Combine(folder, "out", files(1))))
+                   ' A one-sheet PDF right after a sheet group holds its own sheet only.
+                   Dim config = KcsExportService.LoadConfig(wb)
+                   Dim group = KcsExportService.ScanForPreviewItems(config)(0)
+                   group.SheetNames.Add("BBNT")
+                   KcsExportService.RunBatchProcess({group, KcsExportService.ScanForPreviewItems(config)(0)}.ToList(), config, False, KcsExportService.PrintScope.OnlyChecklist)
+                   Assert.Equal(1, Pages(Path.Combine(folder, "out", "02. A01.pdf")))
                End Sub)
     End Sub
 
@@ -208,7 +214,7 @@ Public Class F_KcsTests
                    Dim folder = Fresh("F_stop")
                    Dim config = KcsExportService.LoadConfig(KcsBook(folder))
                    Dim items = KcsExportService.ScanForPreviewItems(config)
-                   items.AddRange(items.Concat(items).ToList())
+                   items.AddRange(Enumerable.Repeat(items, 10).SelectMany(Function(x) x).ToList()) ' long enough for the stop timer to tick
                    Dim stopper As New Timer With {.Interval = 10}
                    AddHandler stopper.Tick, Sub()
                                                 For Each f In Application.OpenForms.OfType(Of Frm_KCS2_Progress)()

@@ -108,6 +108,7 @@ namespace BriviVia.Tests
         {
             Colours();
             Assert.Equal(5.0, Calc("D1", "=SUMCOLOR(\"A1:A5\",\"C1\")"));
+            Assert.Equal(5.0, Calc("D2", "=SUMCOLOR(A1:A5,C1)"));
         }
 
         [Fact]
@@ -115,6 +116,7 @@ namespace BriviVia.Tests
         {
             Colours();
             Assert.Equal(3.0, Calc("D1", "=COUNTCOLOR(\"A1:A5\",\"C1\")"));
+            Assert.Equal(3.0, Calc("D2", "=COUNTCOLOR(A1:A5,C1)"));
         }
 
         [Fact]
