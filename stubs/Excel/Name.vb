@@ -28,9 +28,7 @@ Namespace Microsoft.Office.Interop.Excel
                 Return If(_ws Is Nothing, "", If(_ws.Name.Contains(" "), "'" & _ws.Name & "'", _ws.Name) & "!") & Xl.Name
             End Get
             Set(v As String)
-                Dim bang = v.LastIndexOf("!"c)
-                Dim ws = If(bang > 0, _wb.Resolve(v.Substring(0, bang) & "!A1", Nothing).Worksheet, _ws)
-                v = v.Substring(bang + 1)
+                Dim ws = Names.Scope(_wb, v, _ws)
                 If ws Is _ws Then Xl.Name = v : Return
                 Dim moved = New Names(_wb, ws).Add(v, "=" & Xl.RefersTo, Xl.Visible)
                 Xl.Delete()

@@ -53,13 +53,21 @@ Namespace Microsoft.Office.Interop.Excel
             Dim target = If(TypeOf RefersTo Is Range, CType(RefersTo, Range).Address(External:=True), CStr(RefersTo))
             target = target.TrimStart("="c)
             If target.Contains("]") Then target = target.Substring(target.IndexOf("]"c) + 1).TrimStart("'"c).Replace("'!", "!")
-            Dim ws = _ws, bang = Name.LastIndexOf("!"c)
-            If bang > 0 Then ws = _wb.Resolve(Name.Substring(0, bang) & "!A1", Nothing).Worksheet : Name = Name.Substring(bang + 1)
+            Dim ws = Scope(_wb, Name, _ws)
             Dim names = If(ws Is Nothing, _wb.Xl.DefinedNames, ws.Xl.DefinedNames)
             If names.Contains(Name) Then names.Delete(Name)
             Dim d = names.Add(Name, target)
             If Visible IsNot Type.Missing Then d.Visible = CBool(Visible)
             Return New Name(_wb, ws, d)
+        End Function
+
+        ''' <summary>The sheet a "Data!myName" prefix names, which is taken off name; without a prefix, ws.</summary>
+        Friend Shared Function Scope(wb As Workbook, ByRef name As String, ws As Worksheet) As Worksheet
+            Dim bang = name.LastIndexOf("!"c)
+            If bang <= 0 Then Return ws
+            Dim sheet = wb.Resolve(name.Substring(0, bang) & "!A1", Nothing).Worksheet
+            name = name.Substring(bang + 1)
+            Return sheet
         End Function
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
