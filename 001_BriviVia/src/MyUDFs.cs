@@ -24,14 +24,14 @@ namespace BriviVia
 
         private static string ConvertToVND(decimal number)
         {
-            // Xử lý số 0
-            if (number == 0)
+            // Xử lý số 0 (cả khi phần nguyên bằng 0, như 0,5)
+            if (Math.Abs(number) < 1)
                 return "Không đồng";
 
             // Làm tròn số và lấy phần nguyên
             decimal floorValue = Math.Floor(Math.Abs(number));
             // Tested on the whole part only, so 5000.7 still ends in "chẵn"; negatives are read by
-            // absolute value and lose the sign.
+            // absolute value and get "âm" in front below.
             bool isExactThousand = floorValue % 1000 == 0; // Kiểm tra phần chẵn nghìn
 
             // Danh sách đơn vị bội số của 1000
@@ -90,6 +90,9 @@ namespace BriviVia
             // Thêm "chẵn" nếu là số chẵn nghìn
             if (isExactThousand)
                 resultStr += " chẵn";
+
+            if (number < 0)
+                resultStr = "âm " + resultStr;
 
             // In hoa chữ cái đầu tiên
             resultStr = char.ToUpper(resultStr[0]) + resultStr.Substring(1);

@@ -147,6 +147,9 @@ Friend NotInheritable Class CopilotActionRunner
 
             For Each cell In record.Cells
                 Dim target As Excel.Range = ws.Range(cell.Address)
+                ' An empty format means none was captured, and the current format is left as it
+                ' is. The format goes back first, so text kept under "@" is written back as text.
+                If cell.NumberFormat.Length > 0 Then target.NumberFormat = cell.NumberFormat
                 ' An empty snapshot means the cell was blank or could not be read, so it is
                 ' cleared rather than written.
                 If String.IsNullOrEmpty(cell.Formula) Then
@@ -154,9 +157,6 @@ Friend NotInheritable Class CopilotActionRunner
                 Else
                     target.Formula = cell.Formula
                 End If
-                ' An empty format means none was captured, and the current format is left as it
-                ' is.
-                If cell.NumberFormat.Length > 0 Then target.NumberFormat = cell.NumberFormat
             Next
 
             For Each width In record.ColumnWidths
@@ -208,8 +208,9 @@ Friend NotInheritable Class CopilotActionRunner
                     ' Empty text clears the cell instead of storing an empty string.
                     cell.ClearContents()
                 Else
-                    ' Other text is written as it is.
-                    cell.Value2 = raw
+                    ' Other text is written as it is; text led by "+" or "-" gets an apostrophe,
+                    ' since Excel would read it as a formula, and stays text.
+                    cell.Value2 = If(raw.StartsWith("+") OrElse raw.StartsWith("-"), "'" & raw, raw)
                 End If
             Next
         Next

@@ -79,13 +79,14 @@ Partial Friend NotInheritable Class CopilotHost
     ''' Called without awaiting, so every exception is caught inside.
     ''' </summary>
     Private Shared Async Function PrewarmAsync() As Task
+        Dim warm As Form = Nothing
         Try
             If _stopped Then Return
             Dim env = Await EnvironmentAsync()
             ' State is checked again after the await, because it can change while the
             ' environment is being created.
             If _stopped OrElse Thread.VolatileRead(_paneInits) > 0 OrElse _warmWeb IsNot Nothing Then Return
-            Dim warm As New Form With {
+            warm = New Form With {
                 .ShowInTaskbar = False,
                 .FormBorderStyle = FormBorderStyle.None,
                 .StartPosition = FormStartPosition.Manual,
@@ -97,7 +98,7 @@ Partial Friend NotInheritable Class CopilotHost
             ' initialisation.
             Dim hWnd = warm.Handle
             Dim hEdge = web.Handle
-            If hWnd = IntPtr.Zero OrElse hEdge = IntPtr.Zero Then Return
+            If hWnd = IntPtr.Zero OrElse hEdge = IntPtr.Zero Then warm.Dispose() : Return
             Await web.EnsureCoreWebView2Async(env)
             ' Panes may have started initialising, or shutdown may have begun, during the
             ' await, so the warm-up control is discarded in that case.
@@ -109,6 +110,8 @@ Partial Friend NotInheritable Class CopilotHost
             _warmForm = warm
             _warmWeb = web
         Catch ex As Exception
+            ' A warm-up that failed is not kept; disposing the form disposes its browser control.
+            warm?.Dispose()
         End Try
     End Function
 

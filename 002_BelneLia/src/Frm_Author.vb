@@ -399,7 +399,13 @@ Public Class Frm_Author
             .Text = WebsiteLabel,
             .LinkBehavior = LinkBehavior.HoverUnderline
         }
-        AddHandler websiteLink.LinkClicked, Sub() OpenUrl(WebsiteUrl)
+        AddHandler websiteLink.LinkClicked, Sub()
+                                                Try
+                                                    OpenUrl(WebsiteUrl)
+                                                Catch ex As Exception
+                                                    MessageBox.Show("Không thể mở trình duyệt: " & ex.Message, "Lỗi", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                                                End Try
+                                            End Sub
         cardWebsite.Controls.Add(websiteCap)
         cardWebsite.Controls.Add(websiteLink)
         pnlBody.Controls.Add(cardWebsite)
@@ -597,6 +603,8 @@ Public Class Frm_Author
             ' Clipboard.SetText throws on an empty string or a busy clipboard, and both cases land
             ' in the catch below.
             Clipboard.SetText(text)
+            ' A click while "Đã chép" still shows leaves the first timer to restore the caption.
+            If btn.Text = "Đã chép" Then Return
             Dim originalText = btn.Text
             btn.Text = "Đã chép"
             ' This is a one-shot timer. The first Tick restores the caption, then stops and

@@ -209,7 +209,7 @@ Partial Class Frm_Config
         'cbb_list3
         '
         Me.cbb_list3.FormattingEnabled = True
-        Me.cbb_list3.Location = New System.Drawing.Point(120, 62)
+        Me.cbb_list3.Location = New System.Drawing.Point(120, 74)
         Me.cbb_list3.Name = "cbb_list3"
         Me.cbb_list3.Size = New System.Drawing.Size(610, 23)
         Me.cbb_list3.TabIndex = 5
@@ -217,7 +217,7 @@ Partial Class Frm_Config
         'Label3
         '
         Me.Label3.AutoSize = True
-        Me.Label3.Location = New System.Drawing.Point(16, 66)
+        Me.Label3.Location = New System.Drawing.Point(16, 78)
         Me.Label3.Name = "Label3"
         Me.Label3.Size = New System.Drawing.Size(48, 15)
         Me.Label3.TabIndex = 4
@@ -226,7 +226,7 @@ Partial Class Frm_Config
         'cbb_list2
         '
         Me.cbb_list2.FormattingEnabled = True
-        Me.cbb_list2.Location = New System.Drawing.Point(120, 26)
+        Me.cbb_list2.Location = New System.Drawing.Point(120, 46)
         Me.cbb_list2.Name = "cbb_list2"
         Me.cbb_list2.Size = New System.Drawing.Size(610, 23)
         Me.cbb_list2.TabIndex = 3
@@ -234,7 +234,7 @@ Partial Class Frm_Config
         'Label2
         '
         Me.Label2.AutoSize = True
-        Me.Label2.Location = New System.Drawing.Point(16, 30)
+        Me.Label2.Location = New System.Drawing.Point(16, 50)
         Me.Label2.Name = "Label2"
         Me.Label2.Size = New System.Drawing.Size(41, 15)
         Me.Label2.TabIndex = 2

@@ -24,9 +24,11 @@ Public Class Frm_ConvertFont
         If Gr1_Op1.Checked Then
             Gr1_Op2.Checked = False
             Gr1_Op3.Checked = False
-            ' The target matching the source cannot be newly picked. Choosing a source resets
-            ' codekind to the bare source value until a target button changes.
+            ' The target matching the source cannot be picked, so it is cleared. Choosing a
+            ' source sets codekind to the bare source value; the target still checked adds its
+            ' offset again below.
             Gr2_Op1.Enabled = False
+            Gr2_Op1.Checked = False
             Gr2_Op2.Enabled = True
             Gr2_Op3.Enabled = True
             codekind = 0
@@ -37,6 +39,7 @@ Public Class Frm_ConvertFont
             Gr1_Op3.Checked = False
             Gr2_Op1.Enabled = True
             Gr2_Op2.Enabled = False
+            Gr2_Op2.Checked = False
             Gr2_Op3.Enabled = True
             codekind = 1
             phu = codekind
@@ -47,9 +50,11 @@ Public Class Frm_ConvertFont
             Gr2_Op1.Enabled = True
             Gr2_Op2.Enabled = True
             Gr2_Op3.Enabled = False
+            Gr2_Op3.Checked = False
             codekind = 2
             phu = codekind
         End If
+        Group2_CheckedChanged(sender, e)
     End Sub
     Private Sub Group2_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Gr2_Op1.CheckedChanged, Gr2_Op2.CheckedChanged, Gr2_Op3.CheckedChanged
         If Gr2_Op1.Checked Then
@@ -76,6 +81,8 @@ Public Class Frm_ConvertFont
             codekind = phu
             codekind += 9
         End If
+        ' casekind depends on codekind, so it is worked out again for the case button checked.
+        Group3_CheckedChanged(sender, e)
     End Sub
     Private Sub Group3_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Gr3_Op1.CheckedChanged, Gr3_Op2.CheckedChanged, Gr3_Op3.CheckedChanged, Gr3_Op4.CheckedChanged
         If Gr3_Op1.Checked Then
@@ -89,7 +96,7 @@ Public Class Frm_ConvertFont
             Gr3_Op3.Checked = False
             Gr3_Op4.Checked = False
             ' Values 1, 6 and 8 select the case codes 4 to 6, all others 1 to 3. casekind is read
-            ' from codekind only when a case button changes.
+            ' from codekind when a case button changes and again after codekind changes.
             If codekind = 8 Or codekind = 6 Or codekind = 1 Then casekind = 5 Else casekind = 2
             '******************************************
         ElseIf Gr3_Op3.Checked Then

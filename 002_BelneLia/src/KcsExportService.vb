@@ -657,15 +657,15 @@ Module KcsExportService
                     Dim namePart As String = If(hasHideError, "[Lỗi] ", "")
                     ' processedRows counts every item tried, failed ones included, so the number
                     ' prefix follows list position and failed items leave gaps. Example: third
-                    ' item, code ABC, hide error gives "03. [Lỗi] ABC.pdf".
-                    Dim baseFileName As String = $"{processedRows:00}. {namePart}{item.Code}.pdf"
+                    ' item, code ABC, hide error gives "03. [Lỗi] ABC.pdf"; a code "A/B" gives "A_B".
+                    Dim baseFileName As String = $"{processedRows:00}. {namePart}{SanitizeFileNamePart(item.Code)}.pdf"
                     Dim finalOutputPath As String = Path.Combine(config.OutputFolder, baseFileName)
 
                     Dim counter As Integer = 1
                     ' Existing files are never overwritten; the name gets "_v1", "_v2", ... until
                     ' it is free.
                     While File.Exists(finalOutputPath)
-                        baseFileName = $"{processedRows:00}. {namePart}{item.Code}_v{counter}.pdf"
+                        baseFileName = $"{processedRows:00}. {namePart}{SanitizeFileNamePart(item.Code)}_v{counter}.pdf"
                         finalOutputPath = Path.Combine(config.OutputFolder, baseFileName)
                         counter += 1
                     End While
@@ -1158,7 +1158,7 @@ Module KcsExportService
         Dim ws2 = CType(wb.Sheets(config.Sheet2), Excel.Worksheet)
         Dim ws3 = CType(wb.Sheets(config.Sheet3), Excel.Worksheet)
 
-        Dim tmpPath As String = Path.Combine(System.IO.Path.GetTempPath(), $"Preview_{item.Code}_{DateTime.Now.Ticks}.pdf")
+        Dim tmpPath As String = Path.Combine(System.IO.Path.GetTempPath(), $"Preview_{SanitizeFileNamePart(item.Code)}_{DateTime.Now.Ticks}.pdf")
 
         ' Tăng tốc
         Dim oldScreen = app.ScreenUpdating

@@ -154,7 +154,7 @@ Partial Public Class Main
         ' Kiểm tra an toàn
         If App Is Nothing OrElse App.ActiveWorkbook Is Nothing OrElse App.ActiveSheet Is Nothing Then Exit Sub
 
-        Dim currentName As String = CType(App.ActiveSheet, Worksheet).Name
+        Dim currentName As String = App.ActiveSheet.Name
         For Each ws As Worksheet In App.ActiveWorkbook.Worksheets
             ' The active sheet stays visible, because Excel needs at least one visible sheet in a
             ' workbook. Only worksheets are hidden; chart sheets are left as they are.
@@ -194,7 +194,7 @@ Partial Public Class Main
         App = Globals.ThisAddIn.Application
         If App Is Nothing OrElse App.ActiveWorkbook Is Nothing OrElse App.ActiveSheet Is Nothing Then Exit Sub
         ' Lưu lại tên sheet đang active
-        Dim currentSheetName As String = CType(App.ActiveSheet, Worksheet).Name
+        Dim currentSheetName As String = App.ActiveSheet.Name
         Dim wb As Workbook = App.ActiveWorkbook
 
         ' Giữ lại ít nhất 1 sheet trong workbook

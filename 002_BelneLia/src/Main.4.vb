@@ -123,8 +123,9 @@ Partial Public Class Main
 #Region "Chuyển Font"
     Private Sub But_ConvertFont_Click(sender As Object, e As RibbonControlEventArgs) Handles But_ConvertFont.Click
         ' A new modal form is created on every click, so nothing carries over between uses.
-        Dim frm = New Frm_ConvertFont
-        frm.ShowDialog()
+        Using frm = New Frm_ConvertFont
+            frm.ShowDialog()
+        End Using
     End Sub
 #End Region
 

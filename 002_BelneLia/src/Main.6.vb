@@ -242,6 +242,7 @@ Partial Public Class Main
 
                     Dim searchData As System.Array = ToExcel2DArray(area.Value2, areaRows, 1)
                     Dim fillData As System.Array = ToExcel2DArray(fillRng.Value2, areaRows, 1)
+                    Dim fillFormulas As System.Array = ToExcel2DArray(fillRng.Formula, areaRows, 1)
 
                     For i As Integer = 1 To areaRows
                         ' Convert.ToString turns an empty cell into "". No token is ever empty, so
@@ -249,11 +250,14 @@ Partial Public Class Main
                         If CellMatchesFillSearch(Convert.ToString(searchData.GetValue(i, 1)), searchValuesSet) Then
                             fillData.SetValue(fillValue, i, 1)
                             matchCount += 1
+                        ElseIf Convert.ToString(fillFormulas.GetValue(i, 1)).StartsWith("=") Then
+                            fillData.SetValue(fillFormulas.GetValue(i, 1), i, 1)
                         End If
                     Next
 
                     ' The fill column is written back once per area instead of once per cell.
-                    ' Unmatched rows get back the values read from that same range.
+                    ' Unmatched rows get back the values read from that same range, and formula
+                    ' cells their formulas.
                     fillRng.Value2 = fillData
                 Next
 

@@ -223,8 +223,8 @@ Partial Module Module_ConvertFont
     End Function
     ''' <summary>
     ''' Text with marks stored as separate characters: ProperUni lowercases those marks too, so
-    ''' the loop raises the listed mark characters again where they follow a word's first
-    ''' letter.
+    ''' the loop raises the listed mark characters again where they follow a capital first
+    ''' letter of a word.
     ''' </summary>
     Public Function ProperVni(ByVal vnstr As String)
         Dim result As String = ""
@@ -244,8 +244,9 @@ Partial Module Module_ConvertFont
                         ch = UCase(ch)
                     Else
                         ' A space two places back means this character directly follows the
-                        ' first letter of a word. Marks further inside a word stay lowercase.
-                        If Mid(vnstr, i - 2, 1) = " " Then ch = UCase(ch)
+                        ' first letter of a word; it is raised only when that letter is a capital,
+                        ' as ProperUni left it. Marks further inside a word stay lowercase.
+                        If Mid(vnstr, i - 2, 1) = " " AndAlso Mid(vnstr, i - 1, 1) <> LCase(Mid(vnstr, i - 1, 1)) Then ch = UCase(ch)
                     End If
                 End If
 

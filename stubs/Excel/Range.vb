@@ -310,7 +310,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         ''' <summary>
         ''' A 2-D array fills cell by cell, anything else goes to every cell; "=..." text becomes a formula,
-        ''' and text that reads as a number becomes one unless the cell is formatted as text ("@"), as typed input does.
+        ''' and text that reads as a number becomes one unless the cell is formatted as text ("@") or led by an apostrophe, as typed input does.
         ''' </summary>
         Private Sub SetCells(v As Object, r1c1 As Boolean)
             Dim arr = TryCast(v, Array)
@@ -327,6 +327,10 @@ Namespace Microsoft.Office.Interop.Excel
                         x = If(i <= arr.GetUpperBound(0) AndAlso j <= arr.GetUpperBound(1), arr.GetValue(i, j), XlErr.ToCode(XLError.NoValueAvailable))
                     End If
                     Dim cell = Worksheet.Xl.Cell(r, c), num As Double
+                    If TypeOf x Is String AndAlso CStr(x).StartsWith("'") Then
+                        cell.Value = CStr(x).Substring(1) ' a leading apostrophe keeps typed input as text
+                        Continue For
+                    End If
                     If TypeOf x Is String AndAlso cell.Style.NumberFormat.Format <> "@" AndAlso cell.Style.NumberFormat.NumberFormatId <> 49 AndAlso
                         Double.TryParse(CStr(x), Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, num) Then x = num
                     If TypeOf x Is String AndAlso CStr(x).StartsWith("=") AndAlso CStr(x).Length > 1 Then

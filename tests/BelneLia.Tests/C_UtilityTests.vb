@@ -82,6 +82,18 @@ Public Class C_UtilityTests
                    Assert.Equal("Vieät Nam", ws.Range("A1").Value)
                    Assert.Equal("=""Hà""", ws.Range("B1").Formula)
                    Assert.Equal("VNI-times", ws.Range("A1").Font.Name)
+                   ' Case first, then target, then source: both are worked out from all three.
+                   ws.Range("A1").Value = "áo dài"
+                   Ui.Answer(Sub(f As Form)
+                                 Dim c = CType(f, Frm_ConvertFont)
+                                 c.Gr3_Op4.Checked = True
+                                 c.Gr2_Op2.Checked = True
+                                 c.Gr1_Op3.Checked = True
+                                 c.But_OK.PerformClick()
+                                 c.Close()
+                             End Sub)
+                   Host.Click("But_ConvertFont")
+                   Assert.Equal("AÙo daøi", ws.Range("A1").Value)
                End Sub)
     End Sub
 
@@ -99,6 +111,7 @@ Public Class C_UtilityTests
         Next
         Assert.Equal("VIEÄT NAM", Module_ConvertFont.Changecase(Module_ConvertFont.UNICODEtoVNI("Việt nam"), 4))
         Assert.Equal("AÙo daøi", Module_ConvertFont.ProperVni("AÙO DAØI"))
+        Assert.Equal("AÙo aùo", Module_ConvertFont.ProperVni("AÙO AÙO"))
     End Sub
 
     <Fact>
@@ -106,9 +119,11 @@ Public Class C_UtilityTests
         Ui.Run(Sub()
                    Dim ws = Sheet1(Host.NewBook(New Object() {1}, New Object() {2}, New Object() {3}, New Object() {4}, New Object() {5}))
                    ws.Range("4:4").Hidden = True
+                   ws.Range("B2").Formula = "=A2*10"
                    Reply("A1") : Reply("1, 3-4") : Reply("B1") : Reply("x")
                    Host.Click("But_Fill")
-                   Assert.Equal({"x", Nothing, "x", Nothing, Nothing}, {1, 2, 3, 4, 5}.Select(Function(r) ws.Cells(r, 2).Value).ToArray())
+                   Assert.Equal({"x", 20.0, "x", Nothing, Nothing}, {1, 2, 3, 4, 5}.Select(Function(r) ws.Cells(r, 2).Value).ToArray())
+                   Assert.Equal("=A2*10", ws.Range("B2").Formula)
                    Assert.Equal("Hoàn thành! Đã cập nhật 2 dòng.", Host.App().StatusBar)
                    Host.Click("But_Fill") ' cancelled at the first question
                    Assert.StartsWith("Chọn vùng:  Chọn cột 1", LastShown())
@@ -125,6 +140,10 @@ Public Class C_UtilityTests
                    Assert.Contains(UpdateService.GetDisplayVersion(), texts)
                    Assert.Contains("contact@author.example", texts)
                    Assert.All(Ui.AllControls(f).OfType(Of Button)(), Sub(b) Assert.InRange(f.RectangleToClient(b.RectangleToScreen(b.ClientRectangle)).Right, 0, f.ClientSize.Width))
+                   ' No browser here: the website link says so instead of throwing.
+                   Dim site = Ui.AllControls(f).OfType(Of LinkLabel)().First(Function(l) l.Text.Contains("author.example/tools"))
+                   GetType(LinkLabel).GetMethod("OnLinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(site, {New LinkLabelLinkClickedEventArgs(site.Links(0))})
+                   Assert.StartsWith("Lỗi: Không thể mở trình duyệt", LastShown())
                    f.Close()
                    Assert.NotSame(f, Frm_Author.Instance)
                End Sub)

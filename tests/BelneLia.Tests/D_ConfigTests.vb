@@ -13,6 +13,7 @@ Public Class D_ConfigTests
                    Ui.Answer(Sub(f)
                                  Dim frm = CType(f, Frm_Config)
                                  Assert.Equal("DMHS", frm.cbb_list1.Text)
+                                 Assert.False(frm.cbb_list1.Bounds.IntersectsWith(frm.cbb_list2.Bounds) OrElse frm.cbb_list2.Bounds.IntersectsWith(frm.cbb_list3.Bounds))
                                  frm.txt_pdf.Text = folder
                                  Ui.AnswerWith(DialogResult.OK) ' the folder box, on the folder typed
                                  Ui.Answer(Sub(box)

@@ -95,8 +95,11 @@ Public Class F_KcsTests
                    Dim config = KcsExportService.LoadConfig(wb)
                    Dim group = KcsExportService.ScanForPreviewItems(config)(0)
                    group.SheetNames.Add("BBNT")
-                   KcsExportService.RunBatchProcess({group, KcsExportService.ScanForPreviewItems(config)(0)}.ToList(), config, False, KcsExportService.PrintScope.OnlyChecklist)
+                   Dim slash = KcsExportService.ScanForPreviewItems(config)(0)
+                   slash.Code = "A/01"
+                   KcsExportService.RunBatchProcess({group, KcsExportService.ScanForPreviewItems(config)(0), slash}.ToList(), config, False, KcsExportService.PrintScope.OnlyChecklist)
                    Assert.Equal(1, Pages(Path.Combine(folder, "out", "02. A01.pdf")))
+                   Assert.True(File.Exists(Path.Combine(folder, "out", "03. A_01.pdf"))) ' a code's slash is no folder
                End Sub)
     End Sub
 

@@ -32,6 +32,10 @@ Public Class H_ActionTests
                    Assert.Equal("5.00", ws.Range("B3").Text)
                    CopilotActionRunner.Undo(app, undo)
                    Assert.Equal("General", ws.Range("B3").NumberFormat)
+                   ws.Range("D2").NumberFormat = "@"
+                   ws.Range("D2").Value = "007"
+                   CopilotActionRunner.Undo(app, CopilotActionRunner.Apply(app, Act("numberFormat", "D2", format:="0")))
+                   Assert.Equal("007", ws.Range("D2").Value2) ' text under "@" stays text
 
                    undo = CopilotActionRunner.Apply(app, Act("createTable", "A1:B3"))
                    Assert.Equal(1, ws.ListObjects.Count)

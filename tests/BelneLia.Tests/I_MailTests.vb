@@ -67,6 +67,7 @@ Public Class I_MailTests
                        f.numDelay.Value = 0
                        f.btnSend.PerformClick()
                        WaitFor(Function() f.btnSend.Enabled)
+                       Assert.Equal("Chưa cấu hình SMTP.", EmailSender.TestSmtpConnection(Nothing).ErrorMessage)
                        Dim ws As Excel.Worksheet = wb.Worksheets(1)
                        Assert.Equal("Trạng thái", ws.Cells(1, 3).Value)
                        Assert.Equal({"✅ Đã gửi", "✅ Đã gửi", "✅ Đã gửi"}, Col(ws, 3, 3))

@@ -41,7 +41,7 @@ namespace BriviVia.Tests
         {
             var cases = new (double, string)[]
             {
-                (0, "Không đồng"), (105, "Một trăm lẻ năm đồng"), (21, "Hai mươi mốt đồng"), (25, "Hai mươi lăm đồng"),
+                (0, "Không đồng"), (0.5, "Không đồng"), (105, "Một trăm lẻ năm đồng"), (21, "Hai mươi mốt đồng"), (25, "Hai mươi lăm đồng"),
                 (15, "Mười lăm đồng"), (11, "Mười một đồng"), (1005, "Một nghìn, không trăm, lẻ năm đồng"),
                 (5000.7, "Năm nghìn đồng chẵn"), (1002000, "Một triệu, không trăm, lẻ hai nghìn đồng chẵn"),
                 (2300000000, "Hai tỷ, ba trăm triệu đồng chẵn"),

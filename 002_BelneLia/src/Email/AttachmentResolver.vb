@@ -124,8 +124,8 @@ Public Module AttachmentResolver
         For Each kv In rowData
             Dim token = "{" & kv.Key & "}"
             ' Tokens match case-insensitively and are replaced in dictionary order. A null value
-            ' removes the token.
-            output = Regex.Replace(output, Regex.Escape(token), If(kv.Value, ""), RegexOptions.IgnoreCase)
+            ' removes the token; "$" in a value is doubled so it is written as it is.
+            output = Regex.Replace(output, Regex.Escape(token), If(kv.Value, "").Replace("$", "$$"), RegexOptions.IgnoreCase)
         Next
         Return output
     End Function

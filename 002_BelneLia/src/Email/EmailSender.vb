@@ -164,7 +164,7 @@ Namespace Email
         Public Shared Function TestSmtpConnection(profile As SmtpProfile) As SendResult
             Dim subject = "[AlviVex] Kiểm tra kết nối SMTP"
             Dim body = "<html><body><p>Kết nối SMTP thành công! ✅</p><p>Gửi từ <b>AlviVex v2</b></p></body></html>"
-            Return SendSmtp(profile, profile.FromAddress, subject, body, Nothing)
+            Return SendSmtp(profile, profile?.FromAddress, subject, body, Nothing)
         End Function
     End Class
 End Namespace
