@@ -658,14 +658,15 @@ Module KcsExportService
                     ' processedRows counts every item tried, failed ones included, so the number
                     ' prefix follows list position and failed items leave gaps. Example: third
                     ' item, code ABC, hide error gives "03. [Lỗi] ABC.pdf"; a code "A/B" gives "A_B".
-                    Dim baseFileName As String = $"{processedRows:00}. {namePart}{SanitizeFileNamePart(item.Code)}.pdf"
+                    Dim safeCode As String = SanitizeFileNamePart(item.Code)
+                    Dim baseFileName As String = $"{processedRows:00}. {namePart}{safeCode}.pdf"
                     Dim finalOutputPath As String = Path.Combine(config.OutputFolder, baseFileName)
 
                     Dim counter As Integer = 1
                     ' Existing files are never overwritten; the name gets "_v1", "_v2", ... until
                     ' it is free.
                     While File.Exists(finalOutputPath)
-                        baseFileName = $"{processedRows:00}. {namePart}{SanitizeFileNamePart(item.Code)}_v{counter}.pdf"
+                        baseFileName = $"{processedRows:00}. {namePart}{safeCode}_v{counter}.pdf"
                         finalOutputPath = Path.Combine(config.OutputFolder, baseFileName)
                         counter += 1
                     End While

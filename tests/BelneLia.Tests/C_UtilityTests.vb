@@ -66,33 +66,31 @@ Public Class C_UtilityTests
                End Sub)
     End Sub
 
+    ''' <summary>Chuyển Font with the options checked in the order given, then OK.</summary>
+    Private Shared Sub ConvertFont(ParamArray options As Func(Of Frm_ConvertFont, RadioButton)())
+        Ui.Answer(Sub(f As Form)
+                      Dim c = CType(f, Frm_ConvertFont)
+                      For Each pick In options
+                          pick(c).Checked = True
+                      Next
+                      c.But_OK.PerformClick()
+                      c.Close()
+                  End Sub)
+        Host.Click("But_ConvertFont")
+    End Sub
+
     <Fact>
     Public Sub Convert_font_from_the_form_keeps_formulas()
         Ui.Run(Sub()
                    Dim ws = Sheet1(Host.NewBook(New Object() {"Việt Nam", "=""Hà"""}))
                    ws.Range("A1:B1").Select()
-                   Ui.Answer(Sub(f As Form)
-                                 Dim c = CType(f, Frm_ConvertFont)
-                                 c.Gr1_Op3.Checked = True
-                                 c.Gr2_Op2.Checked = True
-                                 c.But_OK.PerformClick()
-                                 c.Close()
-                             End Sub)
-                   Host.Click("But_ConvertFont")
+                   ConvertFont(Function(c) c.Gr1_Op3, Function(c) c.Gr2_Op2)
                    Assert.Equal("Vieät Nam", ws.Range("A1").Value)
                    Assert.Equal("=""Hà""", ws.Range("B1").Formula)
                    Assert.Equal("VNI-times", ws.Range("A1").Font.Name)
                    ' Case first, then target, then source: both are worked out from all three.
                    ws.Range("A1").Value = "áo dài"
-                   Ui.Answer(Sub(f As Form)
-                                 Dim c = CType(f, Frm_ConvertFont)
-                                 c.Gr3_Op4.Checked = True
-                                 c.Gr2_Op2.Checked = True
-                                 c.Gr1_Op3.Checked = True
-                                 c.But_OK.PerformClick()
-                                 c.Close()
-                             End Sub)
-                   Host.Click("But_ConvertFont")
+                   ConvertFont(Function(c) c.Gr3_Op4, Function(c) c.Gr2_Op2, Function(c) c.Gr1_Op3)
                    Assert.Equal("AÙo daøi", ws.Range("A1").Value)
                End Sub)
     End Sub
