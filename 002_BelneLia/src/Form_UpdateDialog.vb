@@ -297,10 +297,12 @@ Friend Class Form_UpdateDialog
 
                     ' Định dạng danh sách cải thiện bằng bullet
                     If trimmedNote.StartsWith("✨") OrElse trimmedNote.StartsWith("⚡") OrElse trimmedNote.StartsWith("🛠" & ChrW(&HFE0F)) OrElse trimmedNote.StartsWith("🔒") OrElse trimmedNote.StartsWith("•") OrElse trimmedNote.StartsWith("-") Then
-                        rtbNotes.AppendText(trimmedNote.Substring(0, Math.Min(2, trimmedNote.Length)) & " ")
+                        ' The bullet is the first text element, so a one-char bullet takes no letter of the note.
+                        Dim bulletLength As Integer = Globalization.StringInfo.GetNextTextElement(trimmedNote).Length
+                        rtbNotes.AppendText(trimmedNote.Substring(0, bulletLength) & " ")
                         rtbNotes.SelectionFont = New Font("Segoe UI", 9.25F, FontStyle.Regular)
                         rtbNotes.SelectionColor = TextPrimary
-                        rtbNotes.AppendText(trimmedNote.Substring(Math.Min(2, trimmedNote.Length)).Trim() & Environment.NewLine & Environment.NewLine)
+                        rtbNotes.AppendText(trimmedNote.Substring(bulletLength).Trim() & Environment.NewLine & Environment.NewLine)
                     Else
                         rtbNotes.AppendText("• ")
                         rtbNotes.SelectionFont = New Font("Segoe UI", 9.25F, FontStyle.Regular)
@@ -421,6 +423,7 @@ Friend Class Form_UpdateDialog
         _downloadStopwatch = Stopwatch.StartNew()
 
         Try
+            If _webClient IsNot Nothing Then _webClient.Dispose()
             _webClient = New WebClient()
             ' Cấu hình tiến trình bytes nhanh chóng và an toàn với giao diện UI Thread
             AddHandler _webClient.DownloadProgressChanged, AddressOf WebClient_DownloadProgressChanged
@@ -460,6 +463,19 @@ Friend Class Form_UpdateDialog
         If _webClient IsNot Nothing AndAlso _webClient.IsBusy Then
             _webClient.CancelAsync()
         End If
+    End Sub
+
+    ''' <summary>
+    ''' A download still running when the dialog closes is stopped, and its handlers no longer reach the form.
+    ''' </summary>
+    Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
+        If _webClient IsNot Nothing Then
+            RemoveHandler _webClient.DownloadProgressChanged, AddressOf WebClient_DownloadProgressChanged
+            RemoveHandler _webClient.DownloadFileCompleted, AddressOf WebClient_DownloadFileCompleted
+            CancelDownload()
+            _webClient.Dispose()
+        End If
+        MyBase.OnFormClosed(e)
     End Sub
 
     Private Sub OnUpdateReadyToInstall(isClickOnceInstalled As Boolean)

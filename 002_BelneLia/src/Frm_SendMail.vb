@@ -280,6 +280,10 @@ Friend Class Frm_SendMail
             String.Concat(args.Row.AttachmentWarnings.Select(Function(w) " ⚠ " & w)))
     End Sub
 
+    Private Sub Engine_LogMessage(msg As String, isError As Boolean) Handles Engine.LogMessage
+        Log(If(isError, "❌ ", "") & msg)
+    End Sub
+
     Private Sub Engine_BatchCompleted(sentCount As Integer, failedCount As Integer, skippedCount As Integer) Handles Engine.BatchCompleted
         EmailLogHelper.WriteLogSheet(CType(_ws.Parent, Excel.Workbook), _rows)
         lblProgress.Text = EmailLogHelper.SummaryText(_rows)

@@ -148,7 +148,7 @@ Module KcsExportService
 
             Dim nestedRelativePath As String = If(Path.HasExtension(Path.Combine(folder, raw)),
                                                  Path.Combine(folder, raw),
-                                                 Path.Combine(folder, raw & ".pdf"))
+                                                 Path.Combine(folder, raw, Path.GetFileName(raw) & ".pdf"))
             candidates.Add(nestedRelativePath)
         Else
             ' Without a separator, the file is looked up beside the workbook first, then in a
@@ -718,7 +718,7 @@ Module KcsExportService
                     ' with a hide error.
                     errorTaggedCount += 1
                     ' Log lỗi nhưng không tắt báo lỗi đi
-                    If progressForm IsNot Nothing Then progressForm.Report(count, items.Count, "Lỗi: " & item.Code)
+                    If progressForm IsNot Nothing Then progressForm.Report(processedRows, items.Count, "Lỗi: " & item.Code)
                 End Try
             Next
 

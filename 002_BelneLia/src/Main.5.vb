@@ -158,6 +158,7 @@ Partial Public Class Main
             If printArea = "" Then
                 ' Nếu vùng in chưa được thiết lập, thông báo cho người dùng và thoát khỏi Sub
                 MsgBox("Vui lòng thiết lập vùng in trước khi xuất PDF.", vbExclamation)
+                saveDialog.Dispose()
                 Exit Sub
             Else
                 ' Nếu vùng in đã được thiết lập, tiếp tục xuất PDF
@@ -189,6 +190,7 @@ Partial Public Class Main
                     End Try
                 End If
             End If
+            saveDialog.Dispose()
         End If
     End Sub
     Private Sub But_PrintKCS2_Click(sender As Object, e As RibbonControlEventArgs) Handles But_PrintKCS2.Click

@@ -187,9 +187,9 @@ Public Class EmailBatchEngine
         AddHandler _worker.RunWorkerCompleted, Sub(s, e)
                                                    ' Counts span every row passed in, not just those
                                                    ' processed, so rows already Sent when read are
-                                                   ' included. The handler does not inspect
-                                                   ' cancellation or errors, so it reports the same way
-                                                   ' after either.
+                                                   ' included. An error that stopped the batch is
+                                                   ' logged before the counts are reported.
+                                                   If e.Error IsNot Nothing Then RaiseEvent LogMessage(e.Error.Message, True)
                                                    Dim sent = rows.AsEnumerable().Count(Function(r) r.Status = EmailRowStatus.Sent)
                                                    Dim fail = rows.AsEnumerable().Count(Function(r) r.Status = EmailRowStatus.Failed)
                                                    Dim skip = rows.AsEnumerable().Count(Function(r) r.Status = EmailRowStatus.Skipped)

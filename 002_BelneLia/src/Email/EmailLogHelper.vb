@@ -161,6 +161,9 @@ Public Module EmailLogHelper
 
             ws.UsedRange.Columns.AutoFit()
         Catch ex As Exception
+            ' A failed delete must not leave Excel's alerts off.
+            wb.Application.DisplayAlerts = True
+            Helper.ThongBao("Lỗi ghi sheet " & LogSheetName & ": " & ex.Message)
         End Try
     End Sub
 
