@@ -1,14 +1,6 @@
 using System;
 using System.Collections.Generic;
-using System.Linq;
 using ExcelDna.Integration;
-using ExcelDna.Integration.Rtd;
-using Microsoft.Win32;
-using Microsoft.VisualBasic;
-using System.Runtime.InteropServices;
-using System.Collections.Concurrent;
-using System.IO;
-using ExcelDna.IntelliSense;
 
 namespace BriviVia
 {

@@ -45,9 +45,3 @@ namespace ExcelDna.Integration
         }
     }
 }
-
-namespace ExcelDna.Integration.Rtd
-{
-    /// <summary>Placeholder: the add-in imports this namespace but uses none of it.</summary>
-    public abstract class ExcelRtdServer { }
-}
