@@ -8,7 +8,7 @@ namespace BriviVia
         public void AutoOpen()
         {
             // Lets Excel show the ExcelFunction and ExcelArgument descriptions as in-cell hints.
-            ExcelDna.IntelliSense.IntelliSenseServer.Install();
+            IntelliSenseServer.Install();
         }
         public void AutoClose()
         {

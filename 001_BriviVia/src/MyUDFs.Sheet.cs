@@ -17,11 +17,10 @@ namespace BriviVia
                 // worksheet call.
                 object caller = XlCall.Excel(XlCall.xlfCaller);
 
-                if (caller is ExcelReference)
+                if (caller is ExcelReference callerRef)
                 {
-                    ExcelReference caller_ = (ExcelReference)caller;
                     // Excel returns the name as "[Book]Sheet", which ParseSheetName trims.
-                    object sheetName = XlCall.Excel(XlCall.xlSheetNm, caller_);
+                    object sheetName = XlCall.Excel(XlCall.xlSheetNm, callerRef);
                     if (sheetName != null)
                         return ParseSheetName(sheetName.ToString());
                 }
@@ -214,7 +213,7 @@ namespace BriviVia
                     return new object[,] { { values } };
                 }
             }
-            catch (Exception ex)
+            catch
             {
                 // Any failure, not just an unknown name, returns this one-cell message.
                 return new object[,] { { "Name range không tồn tại" } };
@@ -237,23 +236,23 @@ namespace BriviVia
                 // Lấy màu của ô được chọn
                 object colorRange = GetComProperty(app, "Range", AsAddress(colorCell));
                 // Interior.Color is an RGB value, so cells match only on the exact colour.
-                int colorIndex = Conversions.ToInteger(GetComProperty(GetComProperty(colorRange, "Interior"), "Color"));
+                int color = Conversions.ToInteger(GetComProperty(GetComProperty(colorRange, "Interior"), "Color"));
 
                 // Duyệt vùng tính tổng
-                int rowRng = values.GetLength(0);
-                int colRng = values.GetLength(1);
+                int rowCount = values.GetLength(0);
+                int colCount = values.GetLength(1);
 
                 // Range.Cells is 1-based, matching the row and column counts of the value array.
-                for (int r = 1; r <= rowRng; r++)
+                for (int r = 1; r <= rowCount; r++)
                 {
-                    for (int c = 1; c <= colRng; c++)
+                    for (int c = 1; c <= colCount; c++)
                     {
                         object cell = GetComProperty(target, "Cells", r, c);
                         object cellColor = GetComProperty(GetComProperty(cell, "Interior"), "Color");
 
                         // Loose VB comparison, so a colour returned as double still equals the
                         // int.
-                        if (Operators.ConditionalCompareObjectEqual(cellColor, colorIndex, false))
+                        if (Operators.ConditionalCompareObjectEqual(cellColor, color, false))
                         {
                             object val = GetComProperty(cell, "Value");
 

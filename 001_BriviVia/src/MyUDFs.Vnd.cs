@@ -47,9 +47,9 @@ namespace BriviVia
             {
                 // Groups are taken lowest first with their scale index, e.g. 1002000 gives (0,0)
                 // skipped, (1,2), (2,1); all-zero groups are never stored.
-                int groupo = Convert.ToInt32(temp % 1000);
-                if (groupo > 0)
-                    triples.Add(Tuple.Create(idx, groupo));
+                int group = Convert.ToInt32(temp % 1000);
+                if (group > 0)
+                    triples.Add(Tuple.Create(idx, group));
                 // Only seven scale words exist, so a value reaching 10^21 or more gives idx 7 and
                 // scaleUnits[i] throws.
                 temp = Math.Floor(temp / 1000);
