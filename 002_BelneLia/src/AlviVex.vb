@@ -1,7 +1,6 @@
 Imports Microsoft.Office.Tools.Ribbon
 Imports Microsoft.Office.Interop.Excel
 Imports Microsoft.Office.Core
-Imports BelneLia.AnnexeCreatorModule
 Imports Microsoft.VisualStudio.Tools
 
 Partial Public Class AlviVex

@@ -5,7 +5,6 @@ Imports Microsoft.Office.Interop.Excel
 Imports Microsoft.Office.Tools.Ribbon
 Imports Microsoft.VisualBasic.ApplicationServices
 Imports Microsoft.Win32
-Imports BelneLia.Module1
 
 Partial Public Class Main
     Inherits Microsoft.Office.Tools.Ribbon.RibbonBase
