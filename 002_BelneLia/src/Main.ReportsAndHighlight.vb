@@ -2,7 +2,6 @@ Imports System.Reflection
 Imports System.Web.Script.Serialization
 Imports System.Windows.Forms
 Imports Microsoft.Office.Tools.Ribbon
-Imports cExcel = Microsoft.Office.Interop.Excel
 Imports Excel = Microsoft.Office.Interop.Excel
 
 Imports System.Drawing
@@ -133,16 +132,16 @@ Partial Public Class Main
 #Region "Highline PKCS"
     Private Sub HL_Formula_Click(sender As Object, e As RibbonControlEventArgs) Handles HL_Formula.Click
         App = Globals.ThisAddIn.Application
-        Dim selection As cExcel.Range = App.Selection
+        Dim selection As Excel.Range = App.Selection
         If Helper.KiemTraVungChon(selection) Then
             Try
                 Dim found = False
 
-                For Each cell As cExcel.Range In selection.Areas
+                For Each area As Excel.Range In selection.Areas
                     Try
                         ' SpecialCells throws when an area holds no formula cells, so each area
                         ' gets its own Try. found stays False only if every area threw.
-                        cell.SpecialCells(cExcel.XlCellType.xlCellTypeFormulas).Interior.Color = RGB(255, 255, 153)
+                        area.SpecialCells(Excel.XlCellType.xlCellTypeFormulas).Interior.Color = RGB(255, 255, 153)
                         found = True
                     Catch ex As Exception
                     End Try
@@ -161,13 +160,13 @@ Partial Public Class Main
 
     Private Sub HL_Dup_Click(sender As Object, e As RibbonControlEventArgs) Handles HL_Dup.Click
         App = Globals.ThisAddIn.Application
-        Dim selection As cExcel.Range = App.Selection
+        Dim selection As Excel.Range = App.Selection
         If Helper.KiemTraVungChon(selection) Then
             ' Keys are trimmed text compared without case, so "abc" and " ABC" count as
             ' duplicates. Dates and numbers are compared by how Value2 turns into text.
-            Dim valueToRanges = New Dictionary(Of String, List(Of cExcel.Range))(StringComparer.OrdinalIgnoreCase)
+            Dim valueToRanges = New Dictionary(Of String, List(Of Excel.Range))(StringComparer.OrdinalIgnoreCase)
 
-            For Each area As cExcel.Range In selection.Areas
+            For Each area As Excel.Range In selection.Areas
                 Dim values = area.Value2
                 ' Value2 is Nothing only for a single empty cell. A multi-cell area always returns
                 ' an array, and its empty cells are skipped one by one below.
@@ -187,9 +186,9 @@ Partial Public Class Main
                         If key.Length = 0 Then Continue For
 
                         If Not valueToRanges.ContainsKey(key) Then
-                            valueToRanges(key) = New List(Of cExcel.Range)()
+                            valueToRanges(key) = New List(Of Excel.Range)()
                         End If
-                        valueToRanges(key).Add(CType(area.Cells(i, j), cExcel.Range))
+                        valueToRanges(key).Add(CType(area.Cells(i, j), Excel.Range))
                     Next
                 Next
             Next
@@ -208,7 +207,7 @@ Partial Public Class Main
             Dim colorIndex = 0
             For Each kvp In valueToRanges
                 If kvp.Value.Count > 1 Then
-                    Dim dupRange As cExcel.Range = Nothing
+                    Dim dupRange As Excel.Range = Nothing
                     For Each cell In kvp.Value
                         ' The cells are joined across areas so each group is painted with a single
                         ' Interior write.
@@ -233,7 +232,7 @@ Partial Public Class Main
 
     Private Sub HL_Search_Click(sender As Object, e As RibbonControlEventArgs) Handles HL_Search.Click
         App = Globals.ThisAddIn.Application
-        Dim selection As cExcel.Range = App.Selection
+        Dim selection As Excel.Range = App.Selection
         If Helper.KiemTraVungChon(selection) Then
             Dim confirmation = MessageBox.Show("Bạn có muốn chọn 1 ô có sẵn để làm giá trị tìm kiếm không?" & vbCrLf & "Chọn 'Yes' để chọn ô, 'No' để nhập thủ công.", "Chọn cách tìm", MessageBoxButtons.YesNoCancel)
             If confirmation = DialogResult.Cancel Then Exit Sub
@@ -265,14 +264,14 @@ Partial Public Class Main
             End If
 
             Dim foundCount As Integer = 0
-            Dim firstCell As Excel.Range = Nothing
+            Dim matchedCells As Excel.Range = Nothing
 
-            For Each cell As Excel.Range In selection.Areas
-                Dim values = cell.Value2
+            For Each area As Excel.Range In selection.Areas
+                Dim values = area.Value2
                 If values Is Nothing Then Continue For
 
-                Dim rowCount As Integer = cell.Rows.Count
-                Dim colCount As Integer = cell.Columns.Count
+                Dim rowCount As Integer = area.Rows.Count
+                Dim colCount As Integer = area.Columns.Count
                 Dim data As Array = ToExcel2DArray(values, rowCount, colCount)
 
                 For i = 1 To rowCount
@@ -281,17 +280,17 @@ Partial Public Class Main
                         ' Only whole trimmed cell text counts as a match, ignoring case. Cells
                         ' that merely contain the value are not matched.
                         If v IsNot Nothing AndAlso Convert.ToString(v).Trim().Equals(searchValue, StringComparison.OrdinalIgnoreCase) Then
-                            Dim targetCell As Excel.Range = cell.Cells(i, j)
-                            firstCell = If(firstCell Is Nothing, targetCell, App.Union(firstCell, targetCell))
+                            Dim targetCell As Excel.Range = area.Cells(i, j)
+                            matchedCells = If(matchedCells Is Nothing, targetCell, App.Union(matchedCells, targetCell))
                             foundCount += 1
                         End If
                     Next
                 Next
             Next
 
-            If firstCell IsNot Nothing Then
+            If matchedCells IsNot Nothing Then
                 ' All matches are filled yellow at once, replacing any fill they had.
-                firstCell.Interior.Color = RGB(255, 255, 0)
+                matchedCells.Interior.Color = RGB(255, 255, 0)
             End If
 
             If foundCount = 0 Then
