@@ -395,15 +395,15 @@ Partial Public Class Main
         ' Use latest Excel application instance
         App = Globals.ThisAddIn.Application
 
-        Dim ws As Microsoft.Office.Interop.Excel.Range = TryCast(App.Selection, Microsoft.Office.Interop.Excel.Range)
-        If ws Is Nothing Then
+        Dim selection As Microsoft.Office.Interop.Excel.Range = TryCast(App.Selection, Microsoft.Office.Interop.Excel.Range)
+        If selection Is Nothing Then
             MessageBox.Show("Bạn chưa chọn vùng!", "Thông báo", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Return
         End If
 
         ' Each area of a multi-area selection has its own Value2 array, so each one is read and
         ' written separately.
-        For Each area As Microsoft.Office.Interop.Excel.Range In ws.Areas
+        For Each area As Microsoft.Office.Interop.Excel.Range In selection.Areas
             Dim numRows = area.Rows.Count
             Dim numCols = area.Columns.Count
             Dim values As Object = area.Value2

@@ -32,9 +32,9 @@ Partial Public Class Main
                 ' CountA counts every non-empty cell, including formulas that return "", so only
                 ' truly blank rows give 0. Only the cells inside the selection are checked, yet
                 ' EntireRow.Delete removes the whole sheet row.
-                Dim rowCount As Double = App.WorksheetFunction.CountA(rowRange)
+                Dim cellCount As Double = App.WorksheetFunction.CountA(rowRange)
 
-                If rowCount = 0 Then
+                If cellCount = 0 Then
                     ' Hàng trống -> Thêm vào rngToDelete
                     deletedCount += 1
                     If rngToDelete Is Nothing Then

@@ -19,29 +19,29 @@ Partial Public Class Main
             Exit Sub
         End If
 
-        Dim MyRange As Excel.Range = Nothing
-        Dim Count As Integer = 0
+        Dim rngToHide As Excel.Range = Nothing
+        Dim hiddenCount As Integer = 0
 
-        For Each Col As Excel.Range In rng.Columns
+        For Each colRange As Excel.Range In rng.Columns
             ' CountA also counts cells with formulas that return empty text, so such columns are
             ' not hidden.
-            If App.WorksheetFunction.CountA(Col) = 0 Then
-                If MyRange Is Nothing Then
-                    MyRange = Col
+            If App.WorksheetFunction.CountA(colRange) = 0 Then
+                If rngToHide Is Nothing Then
+                    rngToHide = colRange
                 Else
                     ' Empty columns are collected into one union so they are all hidden in a
                     ' single call.
-                    MyRange = App.Union(MyRange, Col)
+                    rngToHide = App.Union(rngToHide, colRange)
                 End If
-                Count += 1
+                hiddenCount += 1
             End If
         Next
 
-        If MyRange IsNot Nothing Then
-            MyRange.EntireColumn.Hidden = True
+        If rngToHide IsNot Nothing Then
+            rngToHide.EntireColumn.Hidden = True
         End If
 
-        Helper.ThongBao("Đã ẩn " & Count & " cột trống trong vùng chọn.")
+        Helper.ThongBao("Đã ẩn " & hiddenCount & " cột trống trong vùng chọn.")
     End Sub
 #End Region
 
@@ -399,15 +399,15 @@ Partial Public Class Main
     End Sub
 
     Private Shared Sub SwapRangeValuesCellByCell(r1 As Excel.Range, r2 As Excel.Range)
-        Dim c1 As List(Of Excel.Range) = GetCellsRowMajor(r1)
-        Dim c2 As List(Of Excel.Range) = GetCellsRowMajor(r2)
-        For i As Integer = 0 To c1.Count - 1
+        Dim cells1 As List(Of Excel.Range) = GetCellsRowMajor(r1)
+        Dim cells2 As List(Of Excel.Range) = GetCellsRowMajor(r2)
+        For i As Integer = 0 To cells1.Count - 1
             ' Both cells are read before either is written, so neither value is lost when the
             ' cells are swapped.
-            Dim tmp1 As Object = c1(i).Formula
-            Dim tmp2 As Object = c2(i).Formula
-            c1(i).Formula = tmp2
-            c2(i).Formula = tmp1
+            Dim formula1 As Object = cells1(i).Formula
+            Dim formula2 As Object = cells2(i).Formula
+            cells1(i).Formula = formula2
+            cells2(i).Formula = formula1
         Next
     End Sub
 

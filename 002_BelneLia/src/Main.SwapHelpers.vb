@@ -42,8 +42,8 @@ Partial Public Class Main
         End If
 
         ' Single-cell string
-        Dim [single] As String = TryCast(data, String)
-        Return [single] IsNot Nothing AndAlso [single].StartsWith("=", StringComparison.Ordinal)
+        Dim text As String = TryCast(data, String)
+        Return text IsNot Nothing AndAlso text.StartsWith("=", StringComparison.Ordinal)
     End Function
 #End Region
 
