@@ -198,8 +198,7 @@ Partial Public Class Main
             App = Globals.ThisAddIn.Application
             Dim wb As Workbook = App.ActiveWorkbook
             ' A Nothing result ends the click here without any further message.
-            Dim vhKCS = WorkbookConfig.Require(wb, "KCS")
-            If vhKCS Is Nothing Then Return
+            If WorkbookConfig.Require(wb, "KCS") Is Nothing Then Return
 
             Dim config As ConfigData = KcsExportService.LoadConfig(wb)
             If config Is Nothing Then Return

@@ -145,7 +145,7 @@ Partial Public Class Main
         ' Regular size matches the 16-pixel image below; ShowImage must be True or the image is
         ' not drawn.
         btn.ControlSize = RibbonControlSize.RibbonControlSizeRegular
-        btn.Image = CType(RibbonIconHelper.ResizeForRibbon(source, 16), Image)
+        btn.Image = RibbonIconHelper.ResizeForRibbon(source, RibbonIconHelper.RegularIconSize)
         btn.ShowImage = True
     End Sub
 
