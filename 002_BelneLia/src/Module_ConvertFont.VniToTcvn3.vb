@@ -1,4 +1,3 @@
-Imports BelneLia.Module_Global
 Imports Microsoft
 Imports Microsoft.Office
 Imports PdfSharp.Drawing
