@@ -2,9 +2,9 @@ Public Class Frm_ConvertFont
     ''' <summary>
     ''' Holds the last source value (0, 1 or 2) so the target handler can rebuild codekind from it.
     ''' </summary>
-    Dim phu
+    Dim sourceKind
     Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        ' Setting Checked here fires the CheckedChanged handlers, which set codekind and phu
+        ' Setting Checked here fires the CheckedChanged handlers, which set codekind and sourceKind
         ' before the explicit assignments below.
         Gr1_Op1.Checked = True
         Gr3_Op1.Checked = True
@@ -32,7 +32,7 @@ Public Class Frm_ConvertFont
             Gr2_Op2.Enabled = True
             Gr2_Op3.Enabled = True
             codekind = 0
-            phu = codekind
+            sourceKind = codekind
             '******************************************
         ElseIf Gr1_Op2.Checked Then
             Gr1_Op1.Checked = False
@@ -42,7 +42,7 @@ Public Class Frm_ConvertFont
             Gr2_Op2.Checked = False
             Gr2_Op3.Enabled = True
             codekind = 1
-            phu = codekind
+            sourceKind = codekind
             '******************************************
         ElseIf Gr1_Op3.Checked Then
             Gr1_Op1.Checked = False
@@ -52,7 +52,7 @@ Public Class Frm_ConvertFont
             Gr2_Op3.Enabled = False
             Gr2_Op3.Checked = False
             codekind = 2
-            phu = codekind
+            sourceKind = codekind
         End If
         Group2_CheckedChanged(sender, e)
     End Sub
@@ -61,9 +61,9 @@ Public Class Frm_ConvertFont
             Gr2_Op2.Checked = False
             Gr2_Op3.Checked = False
             CheckBox1.Text = "Đổi font phù hợp với mã đích: .VnTime"
-            codekind = phu
+            codekind = sourceKind
             ' codekind is the source value plus a target offset: Unicode (2) to TCVN3 gives 5,
-            ' TCVN3 (0) to Unicode gives 9. Starting from phu stops repeated clicks from stacking
+            ' TCVN3 (0) to Unicode gives 9. Starting from sourceKind stops repeated clicks from stacking
             ' offsets.
             codekind += 3
             '******************************************
@@ -71,14 +71,14 @@ Public Class Frm_ConvertFont
             Gr2_Op1.Checked = False
             Gr2_Op3.Checked = False
             CheckBox1.Text = "Đổi font phù hợp với mã đích: VNI-Times"
-            codekind = phu
+            codekind = sourceKind
             codekind += 6
             '******************************************
         ElseIf Gr2_Op3.Checked Then
             Gr2_Op1.Checked = False
             Gr2_Op2.Checked = False
             CheckBox1.Text = "Đổi font phù hợp với mã đích: Times New Roman"
-            codekind = phu
+            codekind = sourceKind
             codekind += 9
         End If
         ' casekind depends on codekind, so it is worked out again for the case button checked.

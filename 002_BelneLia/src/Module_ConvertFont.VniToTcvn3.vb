@@ -11,28 +11,28 @@ Partial Module Module_ConvertFont
     ''' Chuyển tiếng Việt sang tổ hợp TCVN3 (ABC)
     ''' </summary>
     Function VNItoTCVN3(ByVal vnstr As String)
-        Dim vnstr1 As String = ""
+        Dim result As String = ""
         ' Null or empty input is returned unchanged, so a Nothing argument comes back as Nothing
         ' rather than an empty string.
         If String.IsNullOrEmpty(vnstr) Then Return vnstr
-        Dim str1 As String = "", vnstr2 As String = ""
-        Dim iskTuCB As Boolean
+        Dim str1 As String = "", chunk As String = ""
+        Dim hasToneMark As Boolean
         ' Mid$ is 1-based, so positions run from 1 to Len. Len is read once when the loop starts,
         ' which is fine because the input is never modified inside the loop.
         For ipos As Integer = 1 To Len(vnstr)
             str1 = ""
-            iskTuCB = False
+            hasToneMark = False
             ' The ipos < Len check keeps Mid$ from reading past the end, so the last character is
             ' never treated as the start of a pair. Pairing is decided only by the following
             ' character.
             If ipos < Len(vnstr) AndAlso IsVniToneMark(Mid$(vnstr, ipos + 1, 1)) Then
-                iskTuCB = True
+                hasToneMark = True
             End If
             ' Two-character sequences are looked up as a whole, so one output character replaces
             ' both input characters.
-            If iskTuCB Then
-                vnstr2 = Mid$(vnstr, ipos, 2)
-                Select Case vnstr2
+            If hasToneMark Then
+                chunk = Mid$(vnstr, ipos, 2)
+                Select Case chunk
                     Case "aù" : str1 = "¸"
                     Case "aø" : str1 = "µ"
                     Case "aû" : str1 = "¶"
@@ -152,13 +152,13 @@ Partial Module Module_ConvertFont
                     ' A pair that passes IsVniToneMark but is not listed is copied through as both
                     ' characters. Its second character is still skipped below, so it never reaches
                     ' the single-character table.
-                    Case Else : str1 = vnstr2
+                    Case Else : str1 = chunk
                 End Select
             Else
-                vnstr2 = Mid$(vnstr, ipos, 1)
+                chunk = Mid$(vnstr, ipos, 1)
                 ' Characters with no entry pass through unchanged, which leaves plain text and
                 ' punctuation as they were.
-                Select Case vnstr2
+                Select Case chunk
                     Case "ô" : str1 = "¬"
                     Case "i" : str1 = "i"
                     Case "í" : str1 = "Ý"
@@ -182,16 +182,16 @@ Partial Module Module_ConvertFont
                     Case "Ö" : str1 = "¦"
                     Case "Y" : str1 = "Y"
                     Case "Ñ" : str1 = "§"
-                    Case Else : str1 = vnstr2
+                    Case Else : str1 = chunk
                 End Select
             End If
             ' Each step appends exactly one lookup result, so the output keeps the input's order.
-            vnstr1 &= str1
+            result &= str1
             ' Together with the loop's own step this skips the second character of a pair. For
             ' "aùb", ipos 1 consumes "aù", moves to 2, then Next makes it 3 so "b" is read alone.
-            If iskTuCB Then ipos += 1
+            If hasToneMark Then ipos += 1
         Next
-        Return vnstr1
+        Return result
     End Function
 
 #End Region

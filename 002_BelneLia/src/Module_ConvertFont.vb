@@ -84,9 +84,9 @@ Partial Module Module_ConvertFont
         If arr.Rank = 1 Then
             ' 1D array
             Dim lb = arr.GetLowerBound(0)
-            Dim ub = arr.GetLength(0)
+            Dim count = arr.GetLength(0)
             Dim isRow As Boolean = (area.Columns.Count = 1) ' Nếu chỉ có 1 cột thì là row, ngược lại là col
-            For i As Integer = 0 To ub - 1
+            For i As Integer = 0 To count - 1
                 Dim it = arr.GetValue(lb + i)
                 If it Is Nothing Then Continue For
                 Dim s As String = Convert.ToString(it)
