@@ -204,7 +204,7 @@ Public Class Frm_Author
             .Font = New Font("Segoe UI", 16, FontStyle.Bold),
             .ForeColor = Color.White,
             .BackColor = Accent,
-            .Location = New Point(104, LeftPad),
+            .Location = New Point(104, 24),
             .Text = "AlviVex v2"
         }
         lblTagline = New Label() With {
@@ -212,7 +212,7 @@ Public Class Frm_Author
             .Font = New Font("Segoe UI", 9),
             .ForeColor = Color.FromArgb(200, 220, 235),
             .BackColor = Accent,
-            .Location = New Point(106, FooterHeight),
+            .Location = New Point(106, 56),
             .Text = "Add-in hỗ trợ làm việc với Excel"
         }
 
@@ -274,7 +274,7 @@ Public Class Frm_Author
         pnlBody.Controls.Add(lblContactSection)
         rowY += 26
 
-        Dim cardEmail = CreateInfoCard(LeftPad, rowY, CardWidth, FooterHeight)
+        Dim cardEmail = CreateInfoCard(LeftPad, rowY, CardWidth, 56)
         Dim emailCap As New Label() With {
             .AutoSize = True,
             .Font = New Font("Segoe UI", 8),
@@ -305,7 +305,7 @@ Public Class Frm_Author
         pnlBody.Controls.Add(cardEmail)
         rowY += 68
 
-        Dim cardZalo = CreateInfoCard(LeftPad, rowY, CardWidth, FooterHeight)
+        Dim cardZalo = CreateInfoCard(LeftPad, rowY, CardWidth, 56)
         Dim zaloIconPicture As New PictureBox() With {
             .Size = New Size(32, 32),
             .Location = New Point(14, 12),
@@ -321,7 +321,7 @@ Public Class Frm_Author
             .Font = New Font("Segoe UI", 8),
             .ForeColor = TextMuted,
             .BackColor = Color.White,
-            .Location = New Point(FooterHeight, 8),
+            .Location = New Point(56, 8),
             .Text = "Zalo",
             .Cursor = Cursors.Hand
         }
@@ -334,7 +334,7 @@ Public Class Frm_Author
             .ActiveLinkColor = Color.FromArgb(0, 80, 210),
             .VisitedLinkColor = ZaloBlue,
             .BackColor = Color.White,
-            .Location = New Point(FooterHeight, 26),
+            .Location = New Point(56, 26),
             .Text = PhoneNumber,
             .LinkBehavior = LinkBehavior.HoverUnderline,
             .Cursor = Cursors.Hand
@@ -353,7 +353,7 @@ Public Class Frm_Author
         pnlBody.Controls.Add(cardZalo)
         rowY += 68
 
-        Dim cardYoutube = CreateInfoCard(LeftPad, rowY, CardWidth, FooterHeight)
+        Dim cardYoutube = CreateInfoCard(LeftPad, rowY, CardWidth, 56)
         Dim youtubeCap As New Label() With {
             .AutoSize = True,
             .Font = New Font("Segoe UI", 8),
@@ -379,7 +379,7 @@ Public Class Frm_Author
         pnlBody.Controls.Add(cardYoutube)
         rowY += 76
 
-        Dim cardWebsite = CreateInfoCard(LeftPad, rowY, CardWidth, FooterHeight)
+        Dim cardWebsite = CreateInfoCard(LeftPad, rowY, CardWidth, 56)
         Dim websiteCap As New Label() With {
             .AutoSize = True,
             .Font = New Font("Segoe UI", 8),
