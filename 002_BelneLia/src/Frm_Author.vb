@@ -373,7 +373,7 @@ Public Class Frm_Author
             .Text = YoutubeLabel,
             .LinkBehavior = LinkBehavior.HoverUnderline
         }
-        AddHandler youtubeLink.LinkClicked, AddressOf LnkWebsite_LinkClicked
+        AddHandler youtubeLink.LinkClicked, AddressOf LnkYoutube_LinkClicked
         cardYoutube.Controls.Add(youtubeCap)
         cardYoutube.Controls.Add(youtubeLink)
         pnlBody.Controls.Add(cardYoutube)
@@ -590,7 +590,7 @@ Public Class Frm_Author
         End Try
     End Sub
 
-    Private Sub LnkWebsite_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs)
+    Private Sub LnkYoutube_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs)
         Try
             OpenUrl(YoutubeUrl)
         Catch ex As Exception
