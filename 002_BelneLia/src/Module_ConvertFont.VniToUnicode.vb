@@ -7,23 +7,23 @@ Partial Module Module_ConvertFont
     Function VNItoUNICODE(ByVal vnstr As String) As String
         ' Nothing and "" come back unchanged, so callers get Nothing back rather than "".
         If String.IsNullOrEmpty(vnstr) Then Return vnstr
-        Dim outputStr As String = "", tmpStr As String = "", haveSuperscript As Boolean = False, c As String = vnstr
+        Dim outputStr As String = "", tmpStr As String = "", haveSuperscript As Boolean = False
         ' Mid$ is 1-based, so the loop runs from 1 to Len rather than from 0.
-        For i = 1 To Len(c)  ''Convert VNI-Windows to Unicode
+        For i = 1 To Len(vnstr)  ''Convert VNI-Windows to Unicode
             ' Reset at every position so a pair found at the previous index cannot carry over to
             ' this one.
             tmpStr = "" : haveSuperscript = False
             ' The last character has nothing after it, so it always takes the single-character
             ' branch.
-            If i < Len(c) Then  ' if have superscript
-                tmpStr = Mid$(c, i + 1, 1)
+            If i < Len(vnstr) Then  ' if have superscript
+                tmpStr = Mid$(vnstr, i + 1, 1)
                 If IsVniToneMark(tmpStr) Then haveSuperscript = True
             End If
             ' Pairs are tried before single characters. Otherwise a base like "ô" would become "ơ"
             ' on its own and its mark would be handled separately, so the horned letters below
             ' would never be produced.
             If haveSuperscript Then
-                tmpStr = Mid$(c, i, 2)
+                tmpStr = Mid$(vnstr, i, 2)
                 Select Case tmpStr
                     Case "aù" : outputStr += "á"
                     Case "aø" : outputStr += "à"
@@ -151,7 +151,7 @@ Partial Module Module_ConvertFont
             Else ' do not have superscript
                 ' Characters with no entry in this table fall through to Case Else and are copied
                 ' unchanged.
-                tmpStr = Mid$(c, i, 1)
+                tmpStr = Mid$(vnstr, i, 1)
                 Select Case tmpStr
                     Case "ô" : outputStr += "ơ"
                     Case "í" : outputStr += "í"
