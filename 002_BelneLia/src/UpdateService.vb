@@ -6,7 +6,7 @@ Imports System.Web.Script.Serialization
 ''' <summary>
 ''' Version and update checks for the add-in.
 ''' </summary>
-Partial Public NotInheritable Class UpdateService
+Public NotInheritable Class UpdateService
 
     Private Sub New()
     End Sub
