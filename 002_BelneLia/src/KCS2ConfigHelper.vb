@@ -109,8 +109,8 @@ Public Module KCS2ConfigHelper
             ws.Range(kv.Key).NumberFormat = "@"
             ws.Range(kv.Key).Value2 = If(kv.Value, "")
         Next
-        Dim old = ReadHideSheetList(ws).Count
-        If old > 0 Then ws.Range(ws.Cells(1, HideListColumn), ws.Cells(old, HideListColumn)).ClearContents()
+        Dim oldCount = ReadHideSheetList(ws).Count
+        If oldCount > 0 Then ws.Range(ws.Cells(1, HideListColumn), ws.Cells(oldCount, HideListColumn)).ClearContents()
         Dim sheets = If(snapshot.SheetList, New List(Of String))
         For i = 0 To sheets.Count - 1
             ws.Cells(i + 1, HideListColumn).NumberFormat = "@"

@@ -498,7 +498,7 @@ Module KcsExportService
         Catch ex As Exception
 
         End Try
-        Dim printHider = ExcelExportCalcHelper.SwitchToLocalPdfPrinter(app)
+        Dim printerScope = ExcelExportCalcHelper.SwitchToLocalPdfPrinter(app)
         Dim pageBreakScope = ExcelExportCalcHelper.SuppressPageBreaks(wb)
         ' -------------------
 
@@ -789,7 +789,7 @@ Module KcsExportService
             Catch ex As Exception
             End Try
             Try
-                printHider.Dispose()
+                printerScope.Dispose()
             Catch ex As Exception
             End Try
             Try
@@ -1117,10 +1117,10 @@ Module KcsExportService
             Using targetDoc As New PdfSharp.Pdf.PdfDocument()
 
                 ' 1. Lặp qua danh sách file PDF đã tạo
-                For Each fileP In ExportedPDFList
-                    If File.Exists(fileP) Then
+                For Each pdfPath In ExportedPDFList
+                    If File.Exists(pdfPath) Then
                         ' Mở file PDF gốc bằng PdfReader
-                        Using sourceDoc As PdfSharp.Pdf.PdfDocument = PdfSharp.Pdf.IO.PdfReader.Open(fileP, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
+                        Using sourceDoc As PdfSharp.Pdf.PdfDocument = PdfSharp.Pdf.IO.PdfReader.Open(pdfPath, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
 
                             For i As Integer = 0 To sourceDoc.PageCount - 1
                                 Dim loadedPage As PdfSharp.Pdf.PdfPage = sourceDoc.Pages(i)

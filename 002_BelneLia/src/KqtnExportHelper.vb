@@ -341,17 +341,17 @@ Public Class KqtnExportHelper
         ' Groups are written in culture-aware, case-insensitive order of test name.
         sortedKeys.Sort(StringComparer.CurrentCultureIgnoreCase)
 
-        Dim oldSU As Boolean = app.ScreenUpdating
+        Dim oldScreenUpdating As Boolean = app.ScreenUpdating
         app.ScreenUpdating = False
 
         Try
             For Each key As String In sortedKeys
                 Dim items As List(Of KqtnRow) = groups(key)
-                Dim dn As String = If(displayNames.ContainsKey(key), displayNames(key), key)
+                Dim displayName As String = If(displayNames.ContainsKey(key), displayNames(key), key)
 
                 ' Group header
                 ws.Range(ws.Cells(row, 1), ws.Cells(row, 5)).Merge()
-                ws.Cells(row, 1).Value = dn
+                ws.Cells(row, 1).Value = displayName
                 ws.Cells(row, 1).Font.Bold = True
                 ws.Cells(row, 1).HorizontalAlignment = Excel.XlHAlign.xlHAlignLeft
                 row += 1
@@ -392,7 +392,7 @@ Public Class KqtnExportHelper
 
             ws.Columns("A:E").AutoFit()
         Finally
-            app.ScreenUpdating = oldSU
+            app.ScreenUpdating = oldScreenUpdating
         End Try
     End Sub
 
