@@ -191,7 +191,7 @@ Module KcsExportService
         Dim filledPath As String = Path.Combine(Path.GetTempPath(),
                                                 $"CL9_{SanitizeFileNamePart(item.Code)}_{DateTime.Now.Ticks}.pdf")
 
-        If PdfFormHelper.FillAcroFormField(item.Checklist9PdfPath, "Cong_tac_NT", item.CongTacNtValue, filledPath) Then
+        If PdfFormHelper.FillAcroFormField(item.Checklist9PdfPath, PdfFormHelper.FieldCongTacNt, item.CongTacNtValue, filledPath) Then
             Return filledPath
         End If
 
@@ -606,7 +606,7 @@ Module KcsExportService
                     End If
 
                     ' B. Nhập Code vào Sheet 2 (I1)
-                    CType(ws2.Range("I1"), Excel.Range).Value = item.Code
+                    ws2.Range("I1").Value = item.Code
 
                     ' C. Tính toán: chỉ tính các sheet thuộc batch hiện tại
                     sw.Restart()
@@ -1123,9 +1123,7 @@ Module KcsExportService
                         Using sourceDoc As PdfSharp.Pdf.PdfDocument = PdfSharp.Pdf.IO.PdfReader.Open(pdfPath, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
 
                             For i As Integer = 0 To sourceDoc.PageCount - 1
-                                Dim loadedPage As PdfSharp.Pdf.PdfPage = sourceDoc.Pages(i)
-
-                                targetDoc.AddPage(loadedPage)
+                                targetDoc.AddPage(sourceDoc.Pages(i))
                             Next
                         End Using
                     End If
