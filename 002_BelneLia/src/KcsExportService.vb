@@ -191,7 +191,7 @@ Module KcsExportService
         Dim filledPath As String = Path.Combine(Path.GetTempPath(),
                                                 $"CL9_{SanitizeFileNamePart(item.Code)}_{DateTime.Now.Ticks}.pdf")
 
-        If PdfFormHelper.FillAcroFormField(item.Checklist9PdfPath, "Cong_tac_NT", item.CongTacNtValue, filledPath) Then
+        If PdfFormHelper.FillAcroFormField(item.Checklist9PdfPath, PdfFormHelper.FieldCongTacNt, item.CongTacNtValue, filledPath) Then
             Return filledPath
         End If
 
@@ -498,7 +498,7 @@ Module KcsExportService
         Catch ex As Exception
 
         End Try
-        Dim printHider = ExcelExportCalcHelper.SwitchToLocalPdfPrinter(app)
+        Dim printerScope = ExcelExportCalcHelper.SwitchToLocalPdfPrinter(app)
         Dim pageBreakScope = ExcelExportCalcHelper.SuppressPageBreaks(wb)
         ' -------------------
 
@@ -606,7 +606,7 @@ Module KcsExportService
                     End If
 
                     ' B. Nhập Code vào Sheet 2 (I1)
-                    CType(ws2.Range("I1"), Excel.Range).Value = item.Code
+                    ws2.Range("I1").Value = item.Code
 
                     ' C. Tính toán: chỉ tính các sheet thuộc batch hiện tại
                     sw.Restart()
@@ -789,7 +789,7 @@ Module KcsExportService
             Catch ex As Exception
             End Try
             Try
-                printHider.Dispose()
+                printerScope.Dispose()
             Catch ex As Exception
             End Try
             Try
@@ -1117,15 +1117,13 @@ Module KcsExportService
             Using targetDoc As New PdfSharp.Pdf.PdfDocument()
 
                 ' 1. Lặp qua danh sách file PDF đã tạo
-                For Each fileP In ExportedPDFList
-                    If File.Exists(fileP) Then
+                For Each pdfPath In ExportedPDFList
+                    If File.Exists(pdfPath) Then
                         ' Mở file PDF gốc bằng PdfReader
-                        Using sourceDoc As PdfSharp.Pdf.PdfDocument = PdfSharp.Pdf.IO.PdfReader.Open(fileP, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
+                        Using sourceDoc As PdfSharp.Pdf.PdfDocument = PdfSharp.Pdf.IO.PdfReader.Open(pdfPath, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
 
                             For i As Integer = 0 To sourceDoc.PageCount - 1
-                                Dim loadedPage As PdfSharp.Pdf.PdfPage = sourceDoc.Pages(i)
-
-                                targetDoc.AddPage(loadedPage)
+                                targetDoc.AddPage(sourceDoc.Pages(i))
                             Next
                         End Using
                     End If
