@@ -1,4 +1,4 @@
-''' <summary>Nhật ký thi công: bộ lọc đợt IPC dùng chung (phần còn lại của lớp ở issue [E]).</summary>
+''' <summary>Nhật ký thi công: bộ lọc đợt IPC dùng chung.</summary>
 Partial Public Class NhatKyThiCongHelper
 
     ''' <summary>"" lấy tất cả; "1,3" và "1-3" (có thể kết hợp: "1,4-6") cho tập đợt. Sai định dạng trả False.</summary>
