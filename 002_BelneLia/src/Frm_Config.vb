@@ -290,12 +290,12 @@ Friend Class Frm_Config
         chkNew.Text = "Tự động tạo sheet mới nếu chưa có"
         chkNew.Margin = New Padding(4, 4, 24, 4)
 
-        Dim chkBeta = DirectCast(editors("NK.EnableBetongRule"), CheckBox)
-        chkBeta.Text = "Áp dụng quy tắc tên cấu kiện bê tông"
-        chkBeta.Margin = New Padding(4, 4, 4, 4)
+        Dim chkBetong = DirectCast(editors("NK.EnableBetongRule"), CheckBox)
+        chkBetong.Text = "Áp dụng quy tắc tên cấu kiện bê tông"
+        chkBetong.Margin = New Padding(4, 4, 4, 4)
 
         chkRowLayout.Controls.Add(chkNew)
-        chkRowLayout.Controls.Add(chkBeta)
+        chkRowLayout.Controls.Add(chkBetong)
         genConfig.Controls.Add(chkRowLayout)
         ' Keeps the grid above the checkbox row within the top-docked group.
         tlpGen.BringToFront()
@@ -999,12 +999,12 @@ Friend Class Frm_Config
             ' This is the last filled cell in the header row. For an empty row it yields column 1.
             Dim lastCol As Integer = wsA.Cells(HangTD, wsA.Columns.Count).End(Excel.XlDirection.xlToLeft).Column
 
-            Dim history As Object = wsA.Range(wsA.Cells(HangTD, 1), wsA.Cells(HangTD, lastCol)).Value2
+            Dim headerValues As Object = wsA.Range(wsA.Cells(HangTD, 1), wsA.Cells(HangTD, lastCol)).Value2
             Dim listTitles As New List(Of String)()
 
             ' A one-cell range returns a scalar Value2, not a 2-D array.
-            If IsArray(history) Then
-                Dim arr(,) As Object = CType(history, Object(,))
+            If IsArray(headerValues) Then
+                Dim arr(,) As Object = CType(headerValues, Object(,))
                 For col As Integer = 1 To lastCol
                     Dim cellVal As String = Convert.ToString(arr(1, col))
                     ' Blank header cells are skipped, so positions in these lists are not column
@@ -1012,13 +1012,13 @@ Friend Class Frm_Config
                     If Not String.IsNullOrWhiteSpace(cellVal) Then listTitles.Add(cellVal)
                 Next
             Else
-                Dim singleCellVal As String = Convert.ToString(history)
+                Dim singleCellVal As String = Convert.ToString(headerValues)
                 If Not String.IsNullOrWhiteSpace(singleCellVal) Then listTitles.Add(singleCellVal)
             End If
 
             For Each cb In GetAllTitleCombos()
                 ' The current choice is read before Items.Clear() wipes the selection.
-                Dim cuLua As String = GetComboValue(cb)
+                Dim previousChoice As String = GetComboValue(cb)
 
                 cb.Items.Clear()
                 For Each val As String In listTitles
@@ -1028,12 +1028,12 @@ Friend Class Frm_Config
                 ' If the previous title still exists it is reselected. An empty Checklist 1
                 ' defaults to the first title. A title that is no longer present is kept as free
                 ' text rather than dropped.
-                If Not String.IsNullOrWhiteSpace(cuLua) AndAlso cb.Items.Contains(cuLua) Then
-                    cb.SelectedItem = cuLua
-                ElseIf String.IsNullOrWhiteSpace(cuLua) AndAlso cb Is ComboBox1 AndAlso cb.Items.Count > 0 Then
+                If Not String.IsNullOrWhiteSpace(previousChoice) AndAlso cb.Items.Contains(previousChoice) Then
+                    cb.SelectedItem = previousChoice
+                ElseIf String.IsNullOrWhiteSpace(previousChoice) AndAlso cb Is ComboBox1 AndAlso cb.Items.Count > 0 Then
                     cb.SelectedIndex = 0
-                ElseIf Not String.IsNullOrWhiteSpace(cuLua) Then
-                    cb.Text = cuLua
+                ElseIf Not String.IsNullOrWhiteSpace(previousChoice) Then
+                    cb.Text = previousChoice
                 End If
             Next
 

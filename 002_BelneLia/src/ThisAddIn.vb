@@ -37,7 +37,7 @@ Public NotInheritable Class ThisAddIn
             ' Only a DLL next to this add-in whose file name matches the simple name is loaded;
             ' version and culture are not checked.
             If File.Exists(dllPath) Then Return System.Reflection.Assembly.LoadFrom(dllPath)
-        Catch exx As Exception
+        Catch ex As Exception
         End Try
         Return Nothing
     End Function

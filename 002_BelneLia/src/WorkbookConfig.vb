@@ -32,63 +32,63 @@ Friend NotInheritable Class WorkbookConfig
     ''' <summary>Khai báo từng key của sheet Config.</summary>
     Private Shared Function CreateSettings() As List(Of Setting)
         Dim s As New List(Of Setting)
-        Dim dk() As String = {"Col_NoiDung", "Col_NgayBD", "Col_NgayKT",
-                              "Col_NgayNT", "Col_HSE", "Col_IPC"}
-        Dim dkLabel() As String = {"Nội dung công việc", "Ngày bắt đầu", "Ngày kết thúc",
-                                   "Ngày nghiệm thu", "Giấy phép HSE", "IPC"}
-        For i = 0 To dk.Length - 1
+        Dim nkCol() As String = {"Col_NoiDung", "Col_NgayBD", "Col_NgayKT",
+                                 "Col_NgayNT", "Col_HSE", "Col_IPC"}
+        Dim nkColLabel() As String = {"Nội dung công việc", "Ngày bắt đầu", "Ngày kết thúc",
+                                      "Ngày nghiệm thu", "Giấy phép HSE", "IPC"}
+        For i = 0 To nkCol.Length - 1
             ' Legacy cells B2–B7 on _NKTC_Config, one per diary column.
-            s.Add(New Setting("NK." & dk(i), dkLabel(i), "Nhật ký", "column", "",
+            s.Add(New Setting("NK." & nkCol(i), nkColLabel(i), "Nhật ký", "column", "",
                               "B" & CStr(i + 2)))
         Next
-        Dim tq() As String = {"OutputSheetName", "RuleKey1", "RuleValue1", "RuleKey2",
-                              "RuleValue2", "PrefixThiCong", "SuffixThiCong",
-                              "PrefixNghiemThu", "SuffixNghiemThu", "CreateNewSheet",
-                              "EnableBetongRule", "DateFormatMode"}
-        Dim tqLabel() As String = {"Sheet kết quả", "Từ khóa quy tắc 1",
-                                   "Thay thế quy tắc 1", "Từ khóa quy tắc 2",
-                                   "Thay thế quy tắc 2", "Tiền tố thi công",
-                                   "Hậu tố thi công", "Tiền tố nghiệm thu",
-                                   "Hậu tố nghiệm thu", "Cho phép tạo sheet mới",
-                                   "Áp dụng quy tắc bê tông", "Định dạng ngày"}
-        For i = 0 To tq.Length - 1
-            ' Kind follows the position in tq: index 0 is the output sheet, 9 and 10 are bools, 11
-            ' is the date mode, and the rest are text.
+        Dim nkOption() As String = {"OutputSheetName", "RuleKey1", "RuleValue1", "RuleKey2",
+                                    "RuleValue2", "PrefixThiCong", "SuffixThiCong",
+                                    "PrefixNghiemThu", "SuffixNghiemThu", "CreateNewSheet",
+                                    "EnableBetongRule", "DateFormatMode"}
+        Dim nkOptionLabel() As String = {"Sheet kết quả", "Từ khóa quy tắc 1",
+                                         "Thay thế quy tắc 1", "Từ khóa quy tắc 2",
+                                         "Thay thế quy tắc 2", "Tiền tố thi công",
+                                         "Hậu tố thi công", "Tiền tố nghiệm thu",
+                                         "Hậu tố nghiệm thu", "Cho phép tạo sheet mới",
+                                         "Áp dụng quy tắc bê tông", "Định dạng ngày"}
+        For i = 0 To nkOption.Length - 1
+            ' Kind follows the position in nkOption: index 0 is the output sheet, 9 and 10 are bools,
+            ' 11 is the date mode, and the rest are text.
             Dim settingKind As String = If(i = 0, "sheetEditable", If(i = 9 OrElse i = 10, "bool", If(i = 11, "date", "text")))
             ' Index 0 defaults to NKTC_KQ, and indices 9–11 (CreateNewSheet, EnableBetongRule,
             ' DateFormatMode) default to "1".
             Dim defaultValue As String = If(i = 0, "NKTC_KQ", If(i >= 9, "1", ""))
             ' Legacy cells B8–B19, directly after the diary columns.
-            s.Add(New Setting("NK." & tq(i), tqLabel(i), "Nhật ký", settingKind, defaultValue,
+            s.Add(New Setting("NK." & nkOption(i), nkOptionLabel(i), "Nhật ký", settingKind, defaultValue,
                               "B" & CStr(i + 8)))
         Next
-        Dim klab() As String = {"Col_CongTac", "Col_NgayLayMau", "Col_ThiNghiem",
-                                "Col_DotThiNghiem"}
-        Dim klabel() As String = {"Công tác thí nghiệm", "Ngày lấy mẫu", "Thí nghiệm",
-                                  "Đợt thí nghiệm"}
-        For i = 0 To klab.Length - 1
+        Dim kqCol() As String = {"Col_CongTac", "Col_NgayLayMau", "Col_ThiNghiem",
+                                 "Col_DotThiNghiem"}
+        Dim kqColLabel() As String = {"Công tác thí nghiệm", "Ngày lấy mẫu", "Thí nghiệm",
+                                      "Đợt thí nghiệm"}
+        For i = 0 To kqCol.Length - 1
             ' Legacy cells B21–B24.
-            s.Add(New Setting("KQ." & klab(i), klabel(i), "KQTN", "column", "",
+            s.Add(New Setting("KQ." & kqCol(i), kqColLabel(i), "KQTN", "column", "",
                               "B" & CStr(i + 21)))
         Next
         s.Add(New Setting("DM.OutputSheet", "Sheet danh mục (có mẫu sẵn)",
                           "Danh mục", "sheet", "DM"))
         s.Add(New Setting("DM.ListSheet", "Sheet tra cứu", "Danh mục", "sheet",
                           "LIST"))
-        Dim táo() As String = {"PYC", "NTCV", "RemoveText", "ChecklistPrefix",
-                               "TNdoK", "TNbt", "Matbang", "TestType1", "TestType2",
-                               "TestType3", "TestType4", "TestType5"}
-        Dim táoLabel() As String = {"Tên phiếu yêu cầu", "Tên biên bản nghiệm thu",
-                                    "Chuỗi bỏ khỏi tên công tác",
-                                    "Tiền tố checklist", "Tên thí nghiệm độ K",
-                                    "Tên thí nghiệm bê tông", "Tên mặt bằng",
-                                    "Loại thí nghiệm 1", "Loại thí nghiệm 2",
-                                    "Loại thí nghiệm 3", "Loại thí nghiệm 4",
-                                    "Loại thí nghiệm 5"}
+        Dim dmText() As String = {"PYC", "NTCV", "RemoveText", "ChecklistPrefix",
+                                  "TNdoK", "TNbt", "Matbang", "TestType1", "TestType2",
+                                  "TestType3", "TestType4", "TestType5"}
+        Dim dmTextLabel() As String = {"Tên phiếu yêu cầu", "Tên biên bản nghiệm thu",
+                                       "Chuỗi bỏ khỏi tên công tác",
+                                       "Tiền tố checklist", "Tên thí nghiệm độ K",
+                                       "Tên thí nghiệm bê tông", "Tên mặt bằng",
+                                       "Loại thí nghiệm 1", "Loại thí nghiệm 2",
+                                       "Loại thí nghiệm 3", "Loại thí nghiệm 4",
+                                       "Loại thí nghiệm 5"}
         Dim legacyTextCell() As String = {"O1", "O2", "O3", "N1", "N2", "N3", "N4",
                                           "M1", "M2", "M3", "M4", "M5"}
-        For i = 0 To táo.Length - 1
-            s.Add(New Setting("DM." & táo(i), táoLabel(i), "Danh mục", "text", "",
+        For i = 0 To dmText.Length - 1
+            s.Add(New Setting("DM." & dmText(i), dmTextLabel(i), "Danh mục", "text", "",
                               legacyTextCell(i)))
         Next
         Dim colKey() As String = {"ColMaKhoi", "ColDieuKien", "ColRef", "ColTen",
@@ -277,7 +277,7 @@ Friend NotInheritable Class WorkbookConfig
         ' Formula on a multi-cell range returns a 2D array. Assigning it back in the Catch
         ' restores both constants and formulas.
         Dim topFormulaBackup = cfgSheet.Range("A1:K" & CStr(clearTo)).Formula
-        Dim h4FormulaBackup = cfgSheet.Range("F2").Formula
+        Dim f2FormulaBackup = cfgSheet.Range("F2").Formula
         Dim eventsPrevious = wb.Application.EnableEvents
         Try
             ' Events stay off while the sheet is rewritten so workbook change handlers do not run
@@ -288,7 +288,7 @@ Friend NotInheritable Class WorkbookConfig
             KCS2ConfigHelper.SaveToWorksheet(cfgSheet, kcs)
             ' Puts F2 back after SaveToWorksheet, so whatever that call writes there does not
             ' replace the existing formula.
-            cfgSheet.Range("F2").Formula = h4FormulaBackup
+            cfgSheet.Range("F2").Formula = f2FormulaBackup
             Dim sortedValues = cfg.Values.OrderBy(Function(x) x.Key).ToList()
             ' Bounds (Count, 1) give Count + 1 rows by 2 columns. Row 0 holds the marker and
             ' version, and the sorted keys start at row 1.
@@ -301,11 +301,11 @@ Friend NotInheritable Class WorkbookConfig
             ' Clears past the new payload, down to the old extent, so keys left over from a longer
             ' earlier list do not survive into the next Load.
             cfgSheet.Range("J1:K" & CStr(Math.Max(clearTo, sortedValues.Count + 1))).ClearContents()
-            Dim nameRange = cfgSheet.Range("J1:K" & CStr(sortedValues.Count + 1))
+            Dim valueRange = cfgSheet.Range("J1:K" & CStr(sortedValues.Count + 1))
             ' Text format keeps values such as "1" or "0012" as strings when they are read back
             ' through Value2.
-            nameRange.NumberFormat = "@"
-            nameRange.Value2 = payload
+            valueRange.NumberFormat = "@"
+            valueRange.Value2 = payload
 
             Dim printDmhs As Excel.Name = Nothing
             Try
