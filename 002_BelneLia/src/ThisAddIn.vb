@@ -73,7 +73,6 @@ Public NotInheritable Class ThisAddIn
             Dim extractedXllPath As String = Path.Combine(cacheFolder, resourceName)
             Dim stampPath As String = Path.Combine(cacheFolder, "xll.ver")
             Dim leasePath As String = Path.Combine(cacheFolder, "instance.lock")
-            Dim xllPath As String = extractedXllPath
 
             ' Serialises extraction between Excel instances that resolve to the same cache folder.
             Using cacheMutex As New Mutex(False, GetCacheMutexName(cacheFolderName))
@@ -121,7 +120,7 @@ Public NotInheritable Class ThisAddIn
             End Using
 
             ' Runs after the mutex is released; the lease alone keeps the folder alive.
-            XllFunctionHelper.RegisterXll(app, xllPath)
+            XllFunctionHelper.RegisterXll(app, extractedXllPath)
             XllFunctionHelper.RemoveShadowingUdfNames(app)
             ' Runs on a pool thread so startup does not wait on other folders' mutexes.
             Task.Run(Sub() CleanupInactiveXllCaches(cacheRoot, cacheFolder))
@@ -164,12 +163,10 @@ Public NotInheritable Class ThisAddIn
 
     Private Function ComputeCacheKey(ByVal stamp As String) As String
         Using sha As SHA256 = SHA256.Create()
-            Dim hash As String =
-                BitConverter.ToString(sha.ComputeHash(Encoding.UTF8.GetBytes(stamp))) _
+            Return BitConverter.ToString(sha.ComputeHash(Encoding.UTF8.GetBytes(stamp))) _
                 .Replace("-", "") _
                 .Substring(0, 16) _
                 .ToLowerInvariant()
-            Return hash
         End Using
     End Function
 

@@ -216,8 +216,7 @@ Friend NotInheritable Class WorkbookConfig
         Dim snapshot As New NKTCConfigHelper.NktcConfigSnapshot
         ' Fills public fields by reflection. A field is set only when "NK." plus its exact name is
         ' a key, so renaming a field or a key silently leaves it at its default.
-        Dim f = snapshot.GetType().GetFields()
-        For Each fi In f
+        For Each fi In snapshot.GetType().GetFields()
             Dim k = "NK." & fi.Name
             If Values.ContainsKey(k) Then
                 If fi.FieldType Is GetType(Integer) Then
