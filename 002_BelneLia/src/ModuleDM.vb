@@ -415,7 +415,7 @@ Public Class ModuleDM
                 PasteHeaderFromTemplate(xlApp, wsDich, writeRow)
             End If
 
-            Dim startRow As Integer = writeRow + 5
+            Dim startRow As Integer = writeRow + HeaderRowCount
             Dim targetRange As Range = wsDich.Range(wsDich.Cells(startRow, 1), wsDich.Cells(startRow + numOutputRows - 1, 4))
             ' Assigning the array to a range that still holds merged cells would fail or spread
             ' the values.
@@ -449,7 +449,7 @@ Public Class ModuleDM
     Private Function GetDestinationDataLastRow(ws As Worksheet) As Integer
         ' The floor of 5 means a sheet holding only the header clears nothing.
         Dim lastRow As Integer = 5
-        For col = 1 To 6
+        For col = TableFirstCol To TableLastCol
             Dim r As Integer = ws.Cells(ws.Rows.Count, col).End(XlDirection.xlUp).Row
             If r > lastRow Then lastRow = r
         Next
@@ -468,12 +468,12 @@ Public Class ModuleDM
         ' Columns G–O of the data rows are fully cleared, which removes the column H values from
         ' the last run. H1, the default block code, is kept.
         If lastDataRow > 5 Then
-            Dim tableRange As Range = wsDich.Range(wsDich.Cells(6, 1), wsDich.Cells(lastDataRow, 6))
+            Dim tableRange As Range = wsDich.Range(wsDich.Cells(DataStartRow, TableFirstCol), wsDich.Cells(lastDataRow, TableLastCol))
             SafeUnmerge(tableRange)
             tableRange.ClearContents()
             tableRange.ClearFormats()
-            ResetRowHeights(wsDich, 6, lastDataRow)
-            wsDich.Range(wsDich.Cells(6, 7), wsDich.Cells(lastDataRow, ConfigLastCol)).Clear()
+            ResetRowHeights(wsDich, DataStartRow, lastDataRow)
+            wsDich.Range(wsDich.Cells(DataStartRow, ConfigFirstCol), wsDich.Cells(lastDataRow, ConfigLastCol)).Clear()
         End If
     End Sub
 
@@ -521,7 +521,7 @@ Public Class ModuleDM
     ''' </summary>
     Private Sub FixCopiedHeaderRow2Formulas(xlApp As Application, ws As Worksheet, headerTopRow As Integer)
         Dim copiedRow2 As Integer = headerTopRow + 1
-        For col As Integer = 1 To 6
+        For col As Integer = TableFirstCol To TableLastCol
             Dim srcCell As Range = CType(ws.Cells(2, col), Range)
             If Not srcCell.HasFormula Then Continue For
             CType(ws.Cells(copiedRow2, col), Range).Formula = xlApp.ConvertFormula(
