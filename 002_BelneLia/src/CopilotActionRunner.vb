@@ -36,7 +36,7 @@ Friend NotInheritable Class CopilotActionRunner
         Dim address = NormalizeAddress(action.Address, ws.Name)
         Dim target As Excel.Range = ws.Range(address)
         ' Every action except setValues works on exactly the addressed range.
-        Dim probe As Excel.Range = target
+        Dim block As Excel.Range = target
 
         ' setValues writes a block the size of the values, anchored at the first cell
         ' of the address, so the size check runs on the values themselves.
@@ -48,9 +48,9 @@ Friend NotInheritable Class CopilotActionRunner
             EnsureCellCount(valueRows, valueCols)
             ' Only the top-left cell of the address matters here: with address B2:F9 and 3 rows of
             ' 2 values, the block written and snapshotted is B2:C4.
-            probe = CType(target.Cells(1, 1).Resize(valueRows, valueCols), Excel.Range)
+            block = CType(target.Cells(1, 1).Resize(valueRows, valueCols), Excel.Range)
         Else
-            EnsureRangeSize(probe)
+            EnsureRangeSize(block)
         End If
 
         Dim record As New CopilotUndoRecord With {
@@ -71,22 +71,22 @@ Friend NotInheritable Class CopilotActionRunner
             If kind = "autofit" Then
                 ' AutoFit changes only column widths, so widths are recorded instead of cell
                 ' contents.
-                SnapshotWidths(probe, record)
-                probe.Columns.AutoFit()
+                SnapshotWidths(block, record)
+                block.Columns.AutoFit()
             Else
                 ' The snapshot is taken before any write, so a rollback can restore every cell in
                 ' the block.
-                SnapshotCells(probe, record)
+                SnapshotCells(block, record)
                 Select Case kind
                     Case "setFormula"
-                        WriteFormula(probe, action.Formula)
+                        WriteFormula(block, action.Formula)
                     Case "setValues"
-                        WriteValues(probe, action.Values)
+                        WriteValues(block, action.Values)
                     Case "numberFormat"
                         If String.IsNullOrWhiteSpace(action.NumberFormat) Then Throw New InvalidOperationException("Thiếu mã định dạng.")
-                        probe.NumberFormat = action.NumberFormat
+                        block.NumberFormat = action.NumberFormat
                     Case "createTable"
-                        Dim table = ws.ListObjects.Add(Excel.XlListObjectSourceType.xlSrcRange, probe, Type.Missing, Excel.XlYesNoGuess.xlYes)
+                        Dim table = ws.ListObjects.Add(Excel.XlListObjectSourceType.xlSrcRange, block, Type.Missing, Excel.XlYesNoGuess.xlYes)
                         ' The table name is kept so Undo can find the table and unlist it.
                         record.CreatedTableName = table.Name
                     Case Else

@@ -64,12 +64,12 @@ Public Class SendResult
     ''' </summary>
     Public Property SentAt As DateTime = DateTime.Now
 
-    Public Shared Function OK(toAddress As String) As SendResult
+    Public Shared Function Ok(toAddress As String) As SendResult
         Return New SendResult() With {.Success = True, .ToAddress = toAddress}
     End Function
 
-    Public Shared Function Fail(toAddress As String, error_ As String) As SendResult
-        Return New SendResult() With {.Success = False, .ToAddress = toAddress, .ErrorMessage = error_}
+    Public Shared Function Fail(toAddress As String, errorMessage As String) As SendResult
+        Return New SendResult() With {.Success = False, .ToAddress = toAddress, .ErrorMessage = errorMessage}
     End Function
 End Class
 
