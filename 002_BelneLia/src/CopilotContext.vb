@@ -26,7 +26,7 @@ Friend Class CopilotContext
         b.Append("Sheet: ").Append(ws.Name).Append(vbLf)
         b.Append("Vùng dữ liệu: ").Append(usedAddr).Append(vbLf)
         b.Append("Vùng chọn: ").Append(selAddr).Append(vbLf)
-        Dim rows = Math.Min(MaxRows, CInt(used.Rows.Count)), cols = Math.Min(MaxCols, CInt(used.Columns.Count))
+        Dim rows = Math.Min(MaxRows, used.Rows.Count), cols = Math.Min(MaxCols, used.Columns.Count)
         b.Append("Ô (tối đa ").Append(MaxRows).Append(" dòng x ").Append(MaxCols).Append(" cột):").Append(vbLf)
         For r = 1 To rows
             Dim line As New List(Of String)

@@ -109,8 +109,7 @@ Friend Class Ctrl_CopilotPane
             ' are reported back to the page as an error.
             Dim root = TryCast(_ser.DeserializeObject(e.WebMessageAsJson), Dictionary(Of String, Object))
             If root Is Nothing OrElse Not root.ContainsKey("type") Then Return
-            Dim t As String = Convert.ToString(root("type"))
-            Select Case t
+            Select Case Convert.ToString(root("type"))
                 Case "ready"
                     ' Order matters. Once the page is ready, Post sends directly, so queued
                     ' messages must be flushed before boot or they would arrive after it.

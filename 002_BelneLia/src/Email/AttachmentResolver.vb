@@ -104,10 +104,9 @@ Public Module AttachmentResolver
             End If
 
             ' Wildcards supported by Directory.GetFiles natively (*, ?)
-            Dim wildcard = If(pattern.Contains("*") OrElse pattern.Contains("?"), pattern, pattern)
             ' Invalid path characters make this throw. The caller then gets an empty list and
             ' reports the file as not found.
-            Dim files = Directory.GetFiles(folder, wildcard, SearchOption.TopDirectoryOnly)
+            Dim files = Directory.GetFiles(folder, pattern, SearchOption.TopDirectoryOnly)
             result.AddRange(files)
         Catch ex As Exception
             ' Ignore — just return empty

@@ -257,14 +257,12 @@ Public Class EmailBatchEngine
             ' Check for dynamic columns mapping based on AttachMode
             Select Case options.AttachMode
                 Case AttachmentMode.FolderPattern
-                    Dim dynPaths = AttachmentResolver.ResolveByFolder(
+                    attachments.AddRange(AttachmentResolver.ResolveByFolder(
                         options.AttachmentFolder, options.AttachmentPattern, row.Data,
-                        options.AttachAllInFolder, dynamicWarns)
-                    attachments.AddRange(dynPaths)
+                        options.AttachAllInFolder, dynamicWarns))
                 Case AttachmentMode.ColumnPath
-                    Dim colPaths = AttachmentResolver.ResolveByColumn(
-                        options.AttachmentColumnName, row.Data)
-                    attachments.AddRange(colPaths)
+                    attachments.AddRange(AttachmentResolver.ResolveByColumn(
+                        options.AttachmentColumnName, row.Data))
             End Select
 
             ' Store resolved attachments on row for UI display
